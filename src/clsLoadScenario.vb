@@ -15,7 +15,7 @@ Public Class clsLoadScenario
     Public attLockedLanduseIDs As atcCollection 'Landuses that we have already determined are good with the current BMP
     Public attBMPRacActive As Double 'increment the current BMP by BMPRACActive if the BMP model is not complete for the current range of pct area bmp.
     Public attBMPRacPeek As Double  'increment the current BMP by BMPRACPeek if we get to the BMP max or past the constituent max
-    Public IsTargeted As Boolean 'Whether or not this scenario reduces loading of the threshold's constituent
+    Public Property IsTargeted As Boolean 'Whether or not this scenario reduces loading of the threshold's constituent
 
     Public attDataSourceName As String
     Public attDatasetId As Integer
@@ -99,6 +99,14 @@ Public Class clsLoadScenario
                 End If
             End If
             Return pIsInViolation
+        End Get
+    End Property
+    ''' <summary>
+    ''' The violation test at a trial number, as IsInViolation; -1 means the newest trial.
+    ''' </summary>
+    Default Public ReadOnly Property Item(ByVal aTrialNumber As Integer) As Boolean
+        Get
+            Return IsInViolation(aTrialNumber)
         End Get
     End Property
     Public ReadOnly Property IsBMPOverApplied(Optional ByVal aTrialNumber As Integer = -1) As Boolean

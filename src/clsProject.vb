@@ -2614,7 +2614,7 @@ Public Class clsProject
                             .Value(9) = DoubleToString(lLoad.attBMPRACMax, 10, "0.000", , "#", 5)
                             .Value(10) = TrialCount.ToString
                             .Value(11) = "NPS"
-                            Dim lflowRange As clsFlowRange = lLoad.attFlowRange
+                            Dim lflowRange As FlowRange = lLoad.attFlowRange
                             ' Flow range columns stay blank unless a range exists with both bounds
                             ' non-negative.
                             If Not (lflowRange Is Nothing OrElse lflowRange.LowValue < 0 OrElse lflowRange.HighValue < 0) Then
