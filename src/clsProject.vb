@@ -1713,7 +1713,7 @@ Public Class clsProject
         Dim lFileCount As Integer = filesBlock.Count
         Dim lCurFile As HspfFile
 
-        For lFileIndex As Integer = 1 To lFileCount
+        For lFileIndex As Integer = 0 To lFileCount - 1
             lCurFile = filesBlock.Value(lFileIndex)
             With lCurFile
                 If .Typ = "MESSU" AndAlso lCurFile.Name.Trim.ToLower.Contains(".ech") Then

@@ -96,7 +96,7 @@ Public Class clsReach
     End Function
 
     ''' <summary>
-    ''' Records, under the project's current trial number, each targeted load's flow-weighted
+    ''' Records, under the project's current trial number, each load's flow-weighted
     ''' concentration from the reach's output datasets (-99.9 where a dataset is missing) and each
     ''' point source's mean load at its current factor.
     ''' </summary>
@@ -106,7 +106,6 @@ Public Class clsReach
         Dim lFlow As clsLoadScenario = attLoads.ItemByKey("FLOW")
         If lFlow IsNot Nothing Then lFlowTs = pProject.GetTser(attOutputFilename, lFlow.attDatasetId)
         For Each lLoad As clsLoadScenario In attLoads
-            If Not lLoad.IsTargeted Then Continue For
             Dim lConc As Double = -99.9
             Dim lTs As atcTimeseries = pProject.GetTser(attOutputFilename, lLoad.attDatasetId)
             If lTs IsNot Nothing AndAlso lFlowTs IsNot Nothing Then
@@ -182,17 +181,20 @@ Public Class clsReach
     End Sub
 
     ''' <summary>
-    ''' Sets each targeted load's removal fraction in the reach's BMPRAC from its estimate, keeping
-    ''' the current factor where the estimate says the target is met, and scales each point source
+    ''' Sets each targeted load's removal fraction in the reach's BMPRAC from its estimate where it
+    ''' violates its target or is over-applied, keeping the current factor where the target is met, and scales each point source
     ''' flagged for reduction through its MFACT from attPointSourceMFact0 (factor 0 = off).
     ''' </summary>
     Public Sub SetBmpRemoval()
         Dim lBmp As HspfOperation = pProject.OpnBlks("BMPRAC").OperFromId(attId)
         For Each lLoad As clsLoadScenario In attLoads
             If Not lLoad.IsTargeted OrElse lLoad.attBMPHistory.Count = 0 Then Continue For
-            Dim lFactor As Double = If(lLoad.attSaveLastChangeOnly, lLoad.BMPRAC(), lLoad.BMPRACReg())
+            Dim lFactor As Double = CType(lLoad.attBMPHistory.ItemByIndex(lLoad.attBMPHistory.Count - 1), BmpEffect).attBMPFactor
+            If lLoad(-1) OrElse lLoad.IsBMPOverApplied(-1) Then
+                Dim lEstimate As Double = If(lLoad.attSaveLastChangeOnly, lLoad.BMPRAC(), lLoad.BMPRACReg())
+                If Not Double.IsNaN(lEstimate) Then lFactor = lEstimate
+            End If
             If lFactor > 0 AndAlso lLoad.attBMPStart Is Nothing Then lLoad.attBMPStart = New BmpEffect(lFactor, lLoad.LoadConc)
-            If Not lFactor > 0 Then lFactor = CType(lLoad.attBMPHistory.ItemByIndex(lLoad.attBMPHistory.Count - 1), BmpEffect).attBMPFactor
             lLoad.attBMPRacActive = lFactor
             If lBmp IsNot Nothing Then lBmp.Removal.ItemByKey(lLoad.attConstituent) = lFactor
         Next

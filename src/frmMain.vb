@@ -35,6 +35,7 @@ Public Class frmMain
     Private Sub frmMain_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
         If mProject IsNot Nothing Then
             If mProject.UCIIsReady AndAlso mProject.SPECIsReady Then
+                mProject.WriteLogFile(Path.ChangeExtension(mProject.Name, "lrtini"))
             End If
             mProject.Clear()
         End If

@@ -91,6 +91,7 @@ Namespace atcControls
                     End With
                 Next
             Next
+            pView.ClearSelection()
         End Sub
 
         Public Sub SizeAllColumnsToContents(Optional ByVal aTotalWidth As Integer = 0, Optional ByVal aShrinkToTotalWidth As Boolean = True)

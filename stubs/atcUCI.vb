@@ -125,7 +125,11 @@ Namespace atcUCI
                     pText.Add("<<" & lBlock & ">>")
                     lIndex += 1
                     While lIndex < lLines.Length AndAlso lLines(lIndex).Trim <> "END " & lBlock
-                        If Not lLines(lIndex).Contains("***") AndAlso lLines(lIndex).Trim <> "" Then ReadLine(lBlock, lLines(lIndex))
+                        If lLines(lIndex).Contains("***") Then
+                            pText.Add(lLines(lIndex))
+                        ElseIf lLines(lIndex).Trim <> "" Then
+                            ReadLine(lBlock, lLines(lIndex))
+                        End If
                         lIndex += 1
                     End While
                 Else
@@ -201,19 +205,31 @@ Namespace atcUCI
         ''' <summary>Writes the UCI to Name and clears Edited.</summary>
         Public Sub Save()
             Dim lText As New System.Text.StringBuilder
+            Dim lBlock As String = ""
             For Each lLine As String In pText
-                If lLine = "END RUN" AndAlso Not pText.Contains("<<BMPRAC>>") AndAlso OpnBlks("BMPRAC").Ids.Count > 0 Then WriteBlock(lText, "BMPRAC")
-                If lLine.StartsWith("<<") Then WriteBlock(lText, lLine.Trim("<"c, ">"c)) Else lText.AppendLine(lLine)
+                If lBlock <> "" AndAlso Not lLine.Contains("***") Then
+                    WriteBlock(lText, lBlock)
+                    lBlock = ""
+                End If
+                If lLine = "END RUN" AndAlso Not pText.Contains("<<BMPRAC>>") AndAlso OpnBlks("BMPRAC").Ids.Count > 0 Then
+                    lText.AppendLine("BMPRAC")
+                    WriteBlock(lText, "BMPRAC")
+                End If
+                If lLine.StartsWith("<<") Then
+                    lBlock = lLine.Trim("<"c, ">"c)
+                    lText.AppendLine(lBlock)
+                Else
+                    lText.AppendLine(lLine)
+                End If
             Next
+            If lBlock <> "" Then WriteBlock(lText, lBlock)
             File.WriteAllText(Name, lText.ToString)
             Edited = False
         End Sub
 
         Private Sub WriteBlock(ByVal aText As System.Text.StringBuilder, ByVal aBlock As String)
-            aText.AppendLine(aBlock)
             Select Case aBlock
                 Case "FILES"
-                    aText.AppendLine("<FILE>  <UN#>***<----FILE NAME------------------------------------------------->")
                     For lIndex As Integer = 0 To FilesBlock.Count - 1
                         aText.AppendLine(FilesBlock.Value(lIndex).Typ.PadRight(10) & FilesBlock.Value(lIndex).Unit.ToString.PadLeft(3) & "   " & FilesBlock.Value(lIndex).Name)
                     Next
@@ -225,7 +241,6 @@ Namespace atcUCI
                     aText.AppendLine("    END INGRP")
                 Case "BMPRAC"
                     aText.AppendLine("  REMOVAL")
-                    aText.AppendLine("    # Constituent  Fraction ***")
                     For Each lOperation As HspfOperation In OpnBlks("BMPRAC").Ids
                         For lIndex As Integer = 0 To lOperation.Removal.Count - 1
                             aText.AppendLine(lOperation.Id.ToString.PadLeft(5) & " " & CStr(lOperation.Removal.Keys(lIndex)).PadRight(12) & CDbl(lOperation.Removal.ItemByIndex(lIndex)).ToString("0.00000", CultureInfo.InvariantCulture).PadLeft(10))
@@ -233,7 +248,6 @@ Namespace atcUCI
                     Next
                     aText.AppendLine("  END REMOVAL")
                 Case "SCHEMATIC"
-                    aText.AppendLine("<-Source->                  <--Area-->     <-Target->   MBLK   ***")
                     For Each lConnection As HspfConnection In Connections
                         If lConnection.Typ <> 3 Then Continue For
                         With lConnection
@@ -244,7 +258,8 @@ Namespace atcUCI
                     For Each lConnection As HspfConnection In Connections.Cast(Of HspfConnection).Concat(PointSources.Cast(Of HspfConnection))
                         If lConnection.Typ <> Array.IndexOf({"", "EXT SOURCES", "NETWORK", "", "EXT TARGETS"}, aBlock) Then Continue For
                         Dim lLine As String = lConnection.Line.PadRight(38)
-                        aText.AppendLine(lLine.Substring(0, 28) & lConnection.MFact.ToString("0.#####", CultureInfo.InvariantCulture).PadLeft(10) & lLine.Substring(38))
+                        If Val(lLine.Substring(28, 10)) <> lConnection.MFact Then lLine = lLine.Substring(0, 28) & lConnection.MFact.ToString("0.#####", CultureInfo.InvariantCulture).PadLeft(10) & lLine.Substring(38)
+                        aText.AppendLine(lLine.TrimEnd)
                     Next
             End Select
             aText.AppendLine("END " & aBlock)

@@ -14,7 +14,9 @@ Module WinHspfLt
     Private pStart As Double = -1
 
     Function Main(ByVal aArgs() As String) As Integer
-        Dim lUciName As String = Path.GetFullPath(aArgs.Last(Function(aArg) Not aArg.StartsWith("/") AndAlso aArg <> "-1"))
+        Dim lUciName As String = aArgs.LastOrDefault(Function(aArg) File.Exists(aArg))
+        If lUciName Is Nothing Then Return 2
+        lUciName = Path.GetFullPath(lUciName)
         Dim lUci As New HspfUci
         lUci.FastReadUciForStarter(New HspfMsg, lUciName)
         For lIndex As Integer = 0 To lUci.FilesBlock.Count - 1
