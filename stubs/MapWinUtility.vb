@@ -97,7 +97,7 @@ Namespace MapWinUtility
                 lForm.Controls.Add(lButton)
                 lLeft += lButton.Width + 8
             Next
-            lForm.ClientSize = New Drawing.Size(Math.Max(lLeft, lLabel.PreferredWidth + 24), lTop + 35)
+            lForm.ClientSize = New Drawing.Size(Math.Max(Math.Max(lLeft, lLabel.PreferredWidth + 24), TextRenderer.MeasureText(aTitle, lForm.Font).Width + 100), lTop + 35)
             lForm.ShowDialog(aOwner)
             Return lAnswer
         End Function

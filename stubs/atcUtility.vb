@@ -284,13 +284,15 @@ Namespace atcUtility
             Dim lText As New TextBox With {.Multiline = True, .ReadOnly = True, .ScrollBars = ScrollBars.Vertical, .Dock = DockStyle.Fill}
             lForm.Controls.Add(lText)
             If File.Exists(lTopic) Then
-                Dim lHtml As String = Text.RegularExpressions.Regex.Replace(File.ReadAllText(lTopic), "<(title|style)>.*?</\1>", "", Text.RegularExpressions.RegexOptions.Singleline)
-                lHtml = Text.RegularExpressions.Regex.Replace(lHtml, "<(br|p|li|h\d|tr)[^>]*>", vbCrLf, Text.RegularExpressions.RegexOptions.IgnoreCase)
+                Dim lHtml As String = Text.RegularExpressions.Regex.Replace(File.ReadAllText(lTopic), "\s+", " ")
+                lHtml = Text.RegularExpressions.Regex.Replace(lHtml, "<(title|style)>.*?</\1>", "")
+                lHtml = Text.RegularExpressions.Regex.Replace(lHtml, " *<(br|p|li|h\d|tr)[^>]*> *", vbCrLf, Text.RegularExpressions.RegexOptions.IgnoreCase)
                 lText.Text = Net.WebUtility.HtmlDecode(Text.RegularExpressions.Regex.Replace(lHtml, "<[^>]+>", "")).Trim
             Else
                 lText.Text = "Help topic not found: " & lTopic
             End If
             lForm.Show()
+            lText.Select(0, 0)
         End Sub
 
         ''' <summary>Returns the file when it exists; otherwise asks the user when aUserVerify is set.</summary>
@@ -380,8 +382,8 @@ Namespace atcUtility
                 If TypeOf aArgs.ItemByIndex(lIndex) Is Boolean Then
                     lControl = New CheckBox With {.Text = aArgs.Keys(lIndex), .Checked = aArgs.ItemByIndex(lIndex), .Left = 10, .Width = 300}
                 Else
-                    Controls.Add(New Label With {.Text = aArgs.Keys(lIndex), .Left = 10, .Top = lTop + 3, .Width = 180})
-                    lControl = New TextBox With {.Text = aArgs.ItemByIndex(lIndex), .Left = 200, .Width = 110}
+                    Controls.Add(New Label With {.Text = aArgs.Keys(lIndex), .Left = 10, .Top = lTop + 3, .Width = 200})
+                    lControl = New TextBox With {.Text = aArgs.ItemByIndex(lIndex), .Left = 210, .Width = 110}
                 End If
                 lControl.Top = lTop
                 Controls.Add(lControl)
@@ -394,7 +396,7 @@ Namespace atcUtility
             Controls.Add(lCancel)
             AcceptButton = lOk
             CancelButton = lCancel
-            ClientSize = New Drawing.Size(330, lTop + 35)
+            ClientSize = New Drawing.Size(340, lTop + 35)
             If ShowDialog() <> DialogResult.OK Then Return False
             For lIndex As Integer = 0 To lControls.Count - 1
                 If TypeOf lControls(lIndex) Is CheckBox Then

@@ -3,6 +3,7 @@ Imports atcData
 Imports atcUtility
 Imports MapWinUtility
 Imports LoadReductionTool
+Imports System.Windows.Forms
 
 ''' <summary>The jobs of the main window, through clsProject as frmMain joins it.</summary>
 Public Class JobTests
@@ -148,5 +149,68 @@ Public Class JobTests
         Assert.True(lPS.attBMPRacActive < 1)
         Assert.True(lProject.WriteReportFile(Path.ChangeExtension(lProject.Name, "rpt"), True))
         Assert.Contains("10" & vbTab & "SED", File.ReadAllLines(Path.ChangeExtension(lProject.Name, "rpt")).First(Function(aLine) aLine.StartsWith("10" & vbTab & "SED")))
+    End Sub
+
+    <Fact>
+    Public Sub AFailedRunKeepsItsEchoAndIsNotDone()
+        Dim lProject As clsProject = OpenProject(CopySample())
+        Assert.True(lProject.SetupBMPs)
+        File.Delete(Path.Combine(Path.GetDirectoryName(lProject.Name), "basin_in.wdm"))
+        lProject.Run(lProject.Name, Path.GetDirectoryName(lProject.Name))
+        Assert.False(lProject.attNewSimulationDone)
+        Assert.Contains("The RUN has been terminated.", File.ReadAllText(Path.ChangeExtension(lProject.Name, "ech")))
+    End Sub
+
+    <Fact>
+    Public Sub TrialNamesCountOnFromTheCurrentTrial()
+        Dim lProject As clsProject = OpenProject(CopySample())
+        Dim lFolder As String = Path.GetDirectoryName(lProject.Name)
+        lProject.TrialCount = 3
+        File.WriteAllText(Path.Combine(lFolder, "proj_try4.uci"), "old")
+        Assert.Equal(Path.Combine(lFolder, "proj_try4.uci"), lProject.GetNewUCIFilename(Path.Combine(lFolder, "proj_try3.uci")))
+        Assert.Equal(4, lProject.TrialCount)
+        Assert.False(File.Exists(Path.Combine(lFolder, "proj_try4.uci")))
+        lProject.TrialCount = 0
+        Assert.Equal(Path.Combine(lFolder, "proj_try1.uci"), lProject.GetNewUCIFilename(Path.Combine(lFolder, "proj.uci")))
+    End Sub
+
+    <Fact>
+    Public Sub AFlowRangeThatCannotBeMetStopsTheTrial()
+        Dim lUci As String = CopySample()
+        Dim lSpec As String = Path.ChangeExtension(lUci, ".lrtspec")
+        File.WriteAllText(lSpec, File.ReadAllText(lSpec).Replace(vbTab & "10" & vbTab & "90" & vbTab & "%", vbTab & "10" & vbTab & "150" & vbTab & "%"))
+        Assert.False(OpenProject(lUci).CheckFlowRanges)
+    End Sub
+
+    <Fact>
+    Public Sub ClosingAfterTrialsWritesTheLogThatTheNextSessionContinuesFrom()
+        Dim lProject As clsProject = OpenProject(CopySample())
+        Assert.True(Trial(lProject) AndAlso Trial(lProject))
+        Assert.True(lProject.WriteLogFile(Path.ChangeExtension(lProject.Name, "lrtini")))
+        Dim lSpec As String = Path.ChangeExtension(Path.Combine(Path.GetDirectoryName(lProject.Name), "basin.uci"), ".lrtspec")
+        Logger.QueuedAnswers.Enqueue("No")
+        Assert.Equal(1, OpenProject(lProject.Name, lSpec).TrialCountStart)
+        Logger.QueuedAnswers.Enqueue("Yes")
+        Dim lNext As clsProject = OpenProject(lProject.Name, lSpec)
+        Assert.Equal(2, lNext.TrialCountStart)
+        lNext.TrialCount = lNext.TrialCountStart
+        For Each lTrial As Integer In {1, 2}
+            Assert.Equal(Load(lProject, 10, "SED").attBMPHistory.ItemByKey(lTrial).attBMPFactor, Load(lNext, 10, "SED").attBMPHistory.ItemByKey(lTrial).attBMPFactor, 6)
+            Assert.Equal(Load(lProject, 10, "SED").attBMPHistory.ItemByKey(lTrial).attLoadConc, Load(lNext, 10, "SED").attBMPHistory.ItemByKey(lTrial).attLoadConc, 6)
+        Next
+        Assert.Equal(Load(lProject, 10, "SED").attBMPHistory(0).attLoadConc, Load(lNext, 10, "SED").attBMPHistory(0).attLoadConc, 6)
+        Assert.True(lNext.SetupBMPs)
+        Assert.EndsWith("basin_try3.uci", lNext.Name)
+    End Sub
+
+    ' frmMain_Load names the help file and Help or F1 asks for the cover topic. The test host has no
+    ' entry assembly for frmMain_Load, so the two calls are made here as frmMain makes them.
+    <Fact>
+    Public Sub HelpShowsTheCoverPageFromTheProgramFolder()
+        atcUtility.modFile.ShowHelp(ProgramDir & "LoadReductionTool.chm")
+        atcUtility.modFile.ShowHelp("Cover.html")
+        Dim lPage As Form = Application.OpenForms.Cast(Of Form).Single(Function(aForm) aForm.Text = "Help - Cover.html")
+        Assert.Contains("Apply BMP", lPage.Controls(0).Text)
+        lPage.Close()
     End Sub
 End Class

@@ -28,8 +28,8 @@ Public Module Sample
     End Function
 
     ''' <summary>Opens the UCI and the spec beside it as btnBrowseUCI_Click does.</summary>
-    Public Function OpenProject(ByVal aUci As String) As LoadReductionTool.clsProject
-        Dim lProject As New LoadReductionTool.clsProject(aUci, Path.ChangeExtension(aUci, ".lrtspec"), ProgramDir, 1)
+    Public Function OpenProject(ByVal aUci As String, Optional ByVal aSpec As String = "") As LoadReductionTool.clsProject
+        Dim lProject As New LoadReductionTool.clsProject(aUci, If(aSpec = "", Path.ChangeExtension(aUci, ".lrtspec"), aSpec), ProgramDir, 1)
         lProject.BuildExtTargetDictionary()
         If lProject.SPECIsReady Then
             lProject.ApplySpecs()
