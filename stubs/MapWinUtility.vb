@@ -1,6 +1,5 @@
 ' Stand-in for the MapWinUtility library: the Logger (log file, message dialogs, status window)
 ' and the status monitor wrapper that the program calls, written from its calls.
-Imports System.IO
 
 Namespace MapWinUtility
 

@@ -2,8 +2,6 @@
 ' OPN SEQUENCE, SCHEMATIC, NETWORK, EXT SOURCES, EXT TARGETS and the BMPRAC removal table) and
 ' keeps every other block's text as it was. Column layouts are in stubs/README.md.
 Imports atcUtility
-Imports System.IO
-Imports System.Globalization
 
 Namespace atcUCI
 

@@ -1,6 +1,5 @@
 ' Stand-in for the atcUtility library: the collection, delimited and fixed-width tables, file
 ' helpers, number formatting and the argument dialog that the program calls, written from its calls.
-Imports System.IO
 
 Namespace atcUtility
 
@@ -202,28 +201,10 @@ Namespace atcUtility
     ''' <summary>A text file read as records of fixed-width fields.</summary>
     Public Class atcTableFixed
         Private pLines As New List(Of String)
-        Private pStarts As New Dictionary(Of Integer, Integer)
-        Private pLengths As New Dictionary(Of Integer, Integer)
+        Public FieldStart As New Dictionary(Of Integer, Integer)
+        Public FieldLength As New Dictionary(Of Integer, Integer)
         Public NumFields As Integer
         Public CurrentRecord As Integer = 1
-
-        Public Property FieldStart(ByVal aField As Integer) As Integer
-            Get
-                Return pStarts(aField)
-            End Get
-            Set(ByVal aValue As Integer)
-                pStarts(aField) = aValue
-            End Set
-        End Property
-
-        Public Property FieldLength(ByVal aField As Integer) As Integer
-            Get
-                Return pLengths(aField)
-            End Get
-            Set(ByVal aValue As Integer)
-                pLengths(aField) = aValue
-            End Set
-        End Property
 
         Public Function OpenFile(ByVal aFilename As String) As Boolean
             If Not File.Exists(aFilename) Then Return False
@@ -242,9 +223,9 @@ Namespace atcUtility
             Get
                 If CurrentRecord < 1 OrElse CurrentRecord > pLines.Count Then Return ""
                 Dim lLine As String = pLines(CurrentRecord - 1)
-                Dim lStart As Integer = pStarts(aField) - 1
+                Dim lStart As Integer = FieldStart(aField) - 1
                 If lStart >= lLine.Length Then Return ""
-                Return lLine.Substring(lStart, Math.Min(pLengths(aField), lLine.Length - lStart))
+                Return lLine.Substring(lStart, Math.Min(FieldLength(aField), lLine.Length - lStart))
             End Get
         End Property
 

@@ -1,7 +1,6 @@
 ' Stand-in for the atcWDM library. It does not read the binary WDM format: a ".wdm" file here is
 ' the plain text format described in stubs/README.md, one dataset a line.
 Imports atcData
-Imports System.IO
 
 Namespace atcWDM
 
