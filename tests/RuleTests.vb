@@ -1,6 +1,4 @@
 Imports atcData
-Imports atcUtility
-Imports MapWinUtility
 Imports LoadReductionTool
 
 ''' <summary>The rules the jobs rest on: spec parsing, means, flow ranges and BMP estimates.</summary>

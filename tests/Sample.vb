@@ -1,6 +1,3 @@
-Imports atcUtility
-Imports MapWinUtility
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>Copies of the sample model in stubs/sample, opened the way frmMain opens a model.</summary>
