@@ -99,6 +99,8 @@ Namespace atcUCI
         Private pOpnBlks As New Dictionary(Of String, HspfOpnBlk)
         Private pText As New List(Of String) 'other lines as read; "<<NAME>>" marks a block written from the objects
         Private Shared ReadOnly pBlocks() As String = {"FILES", "OPN SEQUENCE", "SCHEMATIC", "NETWORK", "EXT SOURCES", "EXT TARGETS", "BMPRAC"}
+        'the block of each connection type (Typ is the index)
+        Private Shared ReadOnly pConnectionBlocks() As String = {"", "EXT SOURCES", "NETWORK", "SCHEMATIC", "EXT TARGETS"}
         'start and length of: source volume, id, group, member, sub1, sub2, factor, target volume, id, group, member, sub1, sub2
         Private Shared ReadOnly pColumns As New Dictionary(Of String, Integer()) From {
             {"EXT SOURCES", {0, 6, 6, 4, 0, 0, 11, 6, 17, 2, 0, 0, 28, 10, 43, 6, 49, 4, 58, 6, 65, 6, 71, 2, 73, 2}},
@@ -168,7 +170,7 @@ Namespace atcUCI
                     End If
                 Case Else
                     Dim lConnection As HspfConnection = If(aBlock = "EXT SOURCES" AndAlso Field(aLine, aBlock, 7) = "RCHRES", New HspfPointSource, New HspfConnection)
-                    lConnection.Typ = Array.IndexOf({"", "EXT SOURCES", "NETWORK", "", "EXT TARGETS"}, aBlock)
+                    lConnection.Typ = Array.IndexOf(pConnectionBlocks, aBlock)
                     lConnection.Line = aLine
                     Dim lEnd As HspfSrcTar = lConnection.Source
                     For lField As Integer = 0 To 12
@@ -254,7 +256,7 @@ Namespace atcUCI
                     Next
                 Case Else
                     For Each lConnection As HspfConnection In Connections.Cast(Of HspfConnection).Concat(PointSources.Cast(Of HspfConnection))
-                        If lConnection.Typ <> Array.IndexOf({"", "EXT SOURCES", "NETWORK", "", "EXT TARGETS"}, aBlock) Then Continue For
+                        If lConnection.Typ <> Array.IndexOf(pConnectionBlocks, aBlock) Then Continue For
                         Dim lLine As String = lConnection.Line.PadRight(38)
                         If Val(lLine.Substring(28, 10)) <> lConnection.MFact Then lLine = lLine.Substring(0, 28) & lConnection.MFact.ToString("0.#####", CultureInfo.InvariantCulture).PadLeft(10) & lLine.Substring(38)
                         aText.AppendLine(lLine.TrimEnd)
