@@ -246,7 +246,7 @@ Public Class clsLoadScenario
         End If
 
         ' A DO scenario keeps its factor, since raising the BMP is not iterated here.
-        If attConstituent = "DO" OrElse attConstituent = "DOX" Then
+        If attConstituent.ToUpper = "DO" OrElse attConstituent.ToUpper = "DOX" Then
             'For DO there is no need to iterate. The BMP setting will stay at its max
             Return 0
         End If

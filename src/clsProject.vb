@@ -749,10 +749,10 @@ Public Class clsProject
                                     ' skips the row.
                                     If lReachtype.StartsWith("PS") Then
                                         lLoadSpec = lReach.attLoadsPS.ItemByKey(lReachConstit)
-                                        ' MFact0 of a point source is taken from column 4 before
-                                        ' the targeted check, so it is restored even for
+                                        ' MFact0 of a known point source is taken from column 4
+                                        ' before the targeted check, so it is restored even for
                                         ' untargeted point sources.
-                                        Double.TryParse(.Value(LoadMfactColt), lLoadSpec.attPointSourceMFact0)
+                                        If lLoadSpec IsNot Nothing Then Double.TryParse(.Value(LoadMfactColt), lLoadSpec.attPointSourceMFact0)
                                         'reduction of the initial concentration
                                     ElseIf lReachtype.StartsWith("NPS") Then
                                         lLoadSpec = lReach.attLoads.ItemByKey(lReachConstit)
@@ -1158,9 +1158,10 @@ Public Class clsProject
                                         lIsFinished = False
                                     End If
                                 Case "DO", "DOX"
-                                    ' DO keeps the reach open only while CBOD is not over-applied
-                                    ' and DO lies outside its tolerance of the threshold.
-                                    If Not lspsCBOD.IsBMPOverApplied(-1) Then ' when CBOD is not overapplied yet
+                                    ' DO keeps the reach open only while CBOD, if the reach has it,
+                                    ' is not over-applied and DO lies outside its tolerance of the
+                                    ' threshold.
+                                    If lspsCBOD Is Nothing OrElse Not lspsCBOD.IsBMPOverApplied(-1) Then ' when CBOD is not overapplied yet
                                         If Math.Abs(lclsLoad.LoadConc - lclsLoad.attThreshold) > lclsLoad.attTolerance Then
                                             lIsFinished = False
                                         End If
@@ -1839,6 +1840,8 @@ Public Class clsProject
                 Else
                     lThreshold_Tolerence /= 100
                 End If
+            Else
+                lThreshold_Tolerence = -99.0
             End If
 
             ' Maximum BMPRAC must lie in (0, 1]. Zero or less becomes 0.9 and anything above 1
@@ -1849,6 +1852,8 @@ Public Class clsProject
                 ElseIf lThresholdMaxBMPRAC > 1 Then
                     lThresholdMaxBMPRAC = 1.0
                 End If
+            Else
+                lThresholdMaxBMPRAC = -99.0
             End If
 
         End If
@@ -2411,8 +2416,8 @@ Public Class clsProject
 
         Dim lReachesIds As atcCollection = New atcCollection 'Reaches IDs list
 
-        ' Reach ids come from the spec's reaches, landuses and constituents when a spec is loaded,
-        ' otherwise from all UCI reaches. Key and value are both the id, sorted. Neither source
+        ' Reach ids come from the spec's reaches and constituents when a spec is loaded, with all
+        ' UCI reaches when it gives landuses for every reach, otherwise from all UCI reaches. Key and value are both the id, sorted. Neither source
         ' gives an empty list.
         If Not attSpec Is Nothing AndAlso SPECIsReady Then
             For Each lReach As clsReach In attSpec.ListReachesWithSpecs
@@ -2421,12 +2426,14 @@ Public Class clsProject
                     lReachesIds.Add(lReach.attId, lReach.attId)
                 End If
             Next
-            'add rchres from spec's landuse list
-            For Each lReach As clsReach In attSpec.ListLandusesForAllReaches
-                If Not lReachesIds.Contains(lReach.attId) Then
-                    lReachesIds.Add(lReach.attId, lReach.attId)
-                End If
-            Next
+            'add rchres from spec's landuse list: its landuses are given for every model reach
+            If attSpec.ListLandusesForAllReaches.Count > 0 Then
+                For Each lReach As clsReach In attListRchres
+                    If Not lReachesIds.Contains(lReach.attId) Then
+                        lReachesIds.Add(lReach.attId, lReach.attId)
+                    End If
+                Next
+            End If
             'add rchres from spec's constituents list
             For Each lLoad As clsLoadScenario In attSpec.ListConstituentsForAllReaches
                 If Not lLoad.attReach Is Nothing AndAlso Not lReachesIds.Contains(lLoad.attReach.attId) Then
@@ -2491,9 +2498,9 @@ Public Class clsProject
             Dim lIgnoreOverapplyCheck As Integer = 1 'True
 
             If Not aSpecs Is Nothing Then
-                ' A parsed maximum run of zero or less falls back to 50. IGNOREBMPOVERAPPLY stays
-                ' 1 when no settings are given.
-                If Integer.TryParse(aSpecs.ItemByKey("Maximum Run").ToString, lMaxRunCount) AndAlso lMaxRunCount <= 0 Then
+                ' A maximum run that does not parse or is zero or less falls back to 50.
+                ' IGNOREBMPOVERAPPLY stays 1 when no settings are given.
+                If Not Integer.TryParse(aSpecs.ItemByKey("Maximum Run").ToString, lMaxRunCount) OrElse lMaxRunCount <= 0 Then
                     lMaxRunCount = 50
                 End If
                 If aSpecs.ItemByKey("Ignore Overapply BMP Check") Then
@@ -2696,9 +2703,9 @@ Public Class clsProject
                 lSW = New IO.StreamWriter(aFilename, False)
             End If
 
-            ' Six fixed columns plus one concentration and one BMPRAC column per trial; example:
-            ' trials 1 to 3 give 6 + 2 * 3 = 12 fields.
-            Dim lnFields As Integer = 6 + 2 * (TrialCount - TrialCountStart + 1)
+            ' Six fixed columns, one concentration and one BMPRAC column per trial, then Achieved;
+            ' example: trials 1 to 3 give 6 + 2 * 3 + 1 = 13 fields.
+            Dim lnFields As Integer = 7 + 2 * (TrialCount - TrialCountStart + 1)
             Dim lFieldNum As Integer
             ltable = New atcTableDelimited
             With ltable
@@ -2716,6 +2723,7 @@ Public Class clsProject
                     lFieldNum = 6 + 1 + lColIndex - TrialCountStart
                     .FieldName(lFieldNum) = "C" & lColIndex
                 Next
+                lFieldNum = 6 + 1 + TrialCount + 1 - TrialCountStart
 
                 For lColIndex As Integer = TrialCountStart To TrialCount
                     .FieldName(lFieldNum) = "BMPRAC" & lColIndex
@@ -2750,6 +2758,7 @@ Public Class clsProject
                                 .Value(lFieldNum) = "NA"
                             End If
                         Next
+                        lFieldNum = 6 + 1 + TrialCount + 1 - TrialCountStart
 
                         For lColIndex As Integer = TrialCountStart To TrialCount
                             lBMPHist = lLoad.attBMPHistory.ItemByKey(lColIndex)

@@ -64,120 +64,119 @@ Public Class clsSpec
         ' whatever the lists already hold.
         If attProj IsNot Nothing Then
             If File.Exists(attFilename) Then
-                Dim lTextReader As StreamReader = New StreamReader(attFilename)
-                Dim aLine As String
-                While Not lTextReader.EndOfStream
-                    aLine = lTextReader.ReadLine()
+                Using lTextReader As StreamReader = New StreamReader(attFilename)
+                    Dim aLine As String
+                    While Not lTextReader.EndOfStream
+                        aLine = lTextReader.ReadLine()
 
-                    ' A line containing "***" anywhere, not only at its start, is treated as a
-                    ' comment.
-                    If aLine.Contains("***") Then
-                        'do nothing to skip iterating
-                    ElseIf aLine.Trim = "" Then
-                        'do nothing to skip iterating  
-                    Else
-                        If aLine.StartsWith("GLOBAL") Then
-                            Dim lFoundEnd As Boolean = False
-                            ' A header inside an open section is not recognised and is passed on
-                            ' like any other line. A missing END line makes the rest of the file
-                            ' part of this section.
-                            While Not lTextReader.EndOfStream
-                                aLine = lTextReader.ReadLine()
+                        ' A line containing "***" anywhere, not only at its start, is treated as a
+                        ' comment.
+                        If aLine.Contains("***") Then
+                            'do nothing to skip iterating
+                        ElseIf aLine.Trim = "" Then
+                            'do nothing to skip iterating  
+                        Else
+                            If aLine.StartsWith("GLOBAL") Then
+                                Dim lFoundEnd As Boolean = False
+                                ' A header inside an open section is not recognised and is passed on
+                                ' like any other line. A missing END line makes the rest of the file
+                                ' part of this section.
+                                While Not lTextReader.EndOfStream
+                                    aLine = lTextReader.ReadLine()
 
-                                If aLine.Contains("***") Then
-                                    'do nothing to skip iterating
-                                ElseIf aLine.Trim = "" Then
-                                    'do nothing to skip iterating
-                                ElseIf aLine.StartsWith("END GLOBAL") Then
-                                    lFoundEnd = True
-                                    Exit While
-                                Else
-                                    SpecifyGlobal(aLine)
-                                End If
-                            End While
-                            ' Skips the remaining header tests for the END line just consumed.
-                            If lFoundEnd Then Continue While
+                                    If aLine.Contains("***") Then
+                                        'do nothing to skip iterating
+                                    ElseIf aLine.Trim = "" Then
+                                        'do nothing to skip iterating
+                                    ElseIf aLine.StartsWith("END GLOBAL") Then
+                                        lFoundEnd = True
+                                        Exit While
+                                    Else
+                                        SpecifyGlobal(aLine)
+                                    End If
+                                End While
+                                ' Skips the remaining header tests for the END line just consumed.
+                                If lFoundEnd Then Continue While
+                            End If
+
+                            If aLine.StartsWith("AREA") Then
+                                Dim lFoundEnd As Boolean = False
+                                While Not lTextReader.EndOfStream
+                                    aLine = lTextReader.ReadLine()
+
+                                    If aLine.Contains("***") Then
+                                        'do nothing to skip iterating
+                                    ElseIf aLine.Trim = "" Then
+                                        'do nothing to skip iterating
+                                    ElseIf aLine.StartsWith("END AREA") Then
+                                        lFoundEnd = True
+                                        Exit While
+                                    Else
+                                        SpecifyArea(aLine)
+                                    End If
+                                End While
+                                If lFoundEnd Then Continue While
+                            End If
+
+                            If aLine.StartsWith("REMOVAL") Then
+                                Dim lFoundEnd As Boolean = False
+                                While Not lTextReader.EndOfStream
+                                    aLine = lTextReader.ReadLine()
+
+                                    If aLine.Contains("***") Then
+                                        'do nothing to skip iterating
+                                    ElseIf aLine.Trim = "" Then
+                                        'do nothing to skip iterating
+                                    ElseIf aLine.StartsWith("END REMOVAL") Then
+                                        lFoundEnd = True
+                                        Exit While
+                                    Else
+                                        SpecifyRemoval(aLine)
+                                    End If
+                                End While
+                                If lFoundEnd Then Continue While
+                            End If
+
+                            If aLine.StartsWith("LOCK") Then
+                                Dim lFoundEnd As Boolean = False
+                                While Not lTextReader.EndOfStream
+                                    aLine = lTextReader.ReadLine()
+
+                                    If aLine.Contains("***") Then
+                                        'do nothing to skip iterating
+                                    ElseIf aLine.Trim = "" Then
+                                        'do nothing to skip iterating
+                                    ElseIf aLine.StartsWith("END LOCK") Then
+                                        lFoundEnd = True
+                                        Exit While
+                                    Else
+                                        SpecifyLock(aLine)
+                                    End If
+                                End While
+                                If lFoundEnd Then Continue While
+                            End If
+
+                            If aLine.StartsWith("POINTSOURCE") Then
+                                Dim lFoundEnd As Boolean = False
+                                While Not lTextReader.EndOfStream
+                                    aLine = lTextReader.ReadLine()
+
+                                    If aLine.Contains("***") Then
+                                        'do nothing to skip iterating
+                                    ElseIf aLine.Trim = "" Then
+                                        'do nothing to skip iterating
+                                    ElseIf aLine.StartsWith("END POINTSOURCE") Then
+                                        lFoundEnd = True
+                                        Exit While
+                                    Else
+                                        SpecifyPointSource(aLine)
+                                    End If
+                                End While
+                                If lFoundEnd Then Continue While
+                            End If
                         End If
-
-                        If aLine.StartsWith("AREA") Then
-                            Dim lFoundEnd As Boolean = False
-                            While Not lTextReader.EndOfStream
-                                aLine = lTextReader.ReadLine()
-
-                                If aLine.Contains("***") Then
-                                    'do nothing to skip iterating
-                                ElseIf aLine.Trim = "" Then
-                                    'do nothing to skip iterating
-                                ElseIf aLine.StartsWith("END AREA") Then
-                                    lFoundEnd = True
-                                    Exit While
-                                Else
-                                    SpecifyArea(aLine)
-                                End If
-                            End While
-                            If lFoundEnd Then Continue While
-                        End If
-
-                        If aLine.StartsWith("REMOVAL") Then
-                            Dim lFoundEnd As Boolean = False
-                            While Not lTextReader.EndOfStream
-                                aLine = lTextReader.ReadLine()
-
-                                If aLine.Contains("***") Then
-                                    'do nothing to skip iterating
-                                ElseIf aLine.Trim = "" Then
-                                    'do nothing to skip iterating
-                                ElseIf aLine.StartsWith("END REMOVAL") Then
-                                    lFoundEnd = True
-                                    Exit While
-                                Else
-                                    SpecifyRemoval(aLine)
-                                End If
-                            End While
-                            If lFoundEnd Then Continue While
-                        End If
-
-                        If aLine.StartsWith("LOCK") Then
-                            Dim lFoundEnd As Boolean = False
-                            While Not lTextReader.EndOfStream
-                                aLine = lTextReader.ReadLine()
-
-                                If aLine.Contains("***") Then
-                                    'do nothing to skip iterating
-                                ElseIf aLine.Trim = "" Then
-                                    'do nothing to skip iterating
-                                ElseIf aLine.StartsWith("END LOCK") Then
-                                    lFoundEnd = True
-                                    Exit While
-                                Else
-                                    SpecifyLock(aLine)
-                                End If
-                            End While
-                            If lFoundEnd Then Continue While
-                        End If
-
-                        If aLine.StartsWith("POINTSOURCE") Then
-                            Dim lFoundEnd As Boolean = False
-                            While Not lTextReader.EndOfStream
-                                aLine = lTextReader.ReadLine()
-
-                                If aLine.Contains("***") Then
-                                    'do nothing to skip iterating
-                                ElseIf aLine.Trim = "" Then
-                                    'do nothing to skip iterating
-                                ElseIf aLine.StartsWith("END POINTSOURCE") Then
-                                    lFoundEnd = True
-                                    Exit While
-                                Else
-                                    SpecifyPointSource(aLine)
-                                End If
-                            End While
-                            If lFoundEnd Then Continue While
-                        End If
-                    End If
-                End While
-                lTextReader.Close()
-                lTextReader = Nothing
+                    End While
+                End Using
             End If
         End If
 

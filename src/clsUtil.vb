@@ -15,9 +15,9 @@ Public Class clsUtil
     Public Shared Function GeoMetricMean(ByVal aWQts As atcTimeseries, _
                                          Optional ByVal aSpecs As atcDataAttributes = Nothing) As Double
         ' Values are read from index 1 to numValues. Only positive values count in the divisor.
-        ' With log transform, zeros and negatives add 0 to the sum, so they drop out entirely: 0,
-        ' 10 and 1000 give 10^((0+1+3)/2) = 100. Without log transform the same values give
-        ' (0+10+1000)/2 = 505. Returns 0.0 when no value is positive.
+        ' Zeros, negatives and missing (NaN) values add 0 to the sum, so they drop out entirely: 0,
+        ' 10 and 1000 give 10^((0+1+3)/2) = 100 with log transform and (0+10+1000)/2 = 505
+        ' without. Returns 0.0 when no value is positive.
         Dim aGeoMeanOrSubGeoMean As Double = 0.0
         Dim sumLOG10ofAllValues As Double = 0.0
         Dim numPositiveValues As Double = 0.0
@@ -75,6 +75,8 @@ Public Class clsUtil
 
             If lUseLogTransform Then
                 If aValue > 0.0 Then aValue = Math.Log10(aValue) Else aValue = 0.0
+            ElseIf Not aValue > 0.0 Then
+                aValue = 0.0
             End If
             sumLOG10ofAllValues += aValue
         Next

@@ -134,7 +134,7 @@ Public Class frmMain
     End Sub
 
     Private Sub btnCalc_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCalc.Click
-        If String.IsNullOrEmpty(txtUCI.Text) Then Exit Sub
+        If String.IsNullOrEmpty(txtUCI.Text) OrElse mProject Is Nothing Then Exit Sub
 
         If Not mProject Is Nothing Then
             If Not mProject.UCIIsReady Then
@@ -219,6 +219,7 @@ Public Class frmMain
             mProject = Nothing
         End If
         mProject = New clsProject(DialogInitialDir, specName, g_ProgramDir, 1)
+        mProject.attAutoRun = chkAutoRun.Checked
         If mProject.UCIIsReady Then
             ' The target dictionary is built as soon as the UCI is ready, even if the spec then
             ' fails to load.
@@ -308,6 +309,7 @@ Public Class frmMain
             PopulateGrid()
             txtSpec.Text = DialogInitialDir
             btnBrowseSpec.Enabled = False
+            chkStatus_CheckedChanged(Nothing, Nothing)
             SaveSetting("JALRIBEXLoadReductionTool", "Settings", "LRTSPEC", DialogInitialDir)
         Else
             Logger.Msg("Specification file is not ready. Result grid is not activiated.")
@@ -352,8 +354,10 @@ Public Class frmMain
                         End With
                         Dim ok As Boolean = argForm.AskUser("Specify", aTmp)
                         If ok Then
-                            Dim extraRuns As Integer = CInt(aTmp.ItemByKey("Additional Runs"))
-                            ' Zero or a negative count ends auto run instead of extending it.
+                            Dim extraRuns As Integer = 0
+                            Integer.TryParse(CStr(aTmp.ItemByKey("Additional Runs")), extraRuns)
+                            ' Zero, a negative count or text that is no number ends auto run
+                            ' instead of extending it.
                             If extraRuns > 0 Then
                                 mProject.attSpec.MaxRun += extraRuns
                             Else
@@ -487,8 +491,9 @@ Public Class frmMain
     Private Sub chkAutoRun_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkAutoRun.CheckedChanged
         If chkAutoRun.Checked Then
             btnCalc.Enabled = False
-            ' The flag is only pushed to a project that already exists. Run Model is disabled
-            ' whenever Auto Run is checked, so runs then start only from Apply BMP.
+            ' The flag is only pushed to a project that already exists; a project created later
+            ' takes it when its UCI loads. Run Model is disabled whenever Auto Run is checked, so
+            ' runs then start only from Apply BMP.
             If Not mProject Is Nothing Then
                 mProject.attAutoRun = True
             End If

@@ -77,6 +77,17 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub SpecTemplateAndApplyBmpTakeLanduseAreasGivenForEveryReach()
+        Dim lUci As String = CopySample()
+        Dim lSpec As String = Path.ChangeExtension(lUci, ".lrtspec")
+        File.WriteAllText(lSpec, File.ReadAllText(lSpec).Replace("30" & vbTab & "P" & vbTab & "102", "*" & vbTab & "P" & vbTab & "102"))
+        Dim lProject As clsProject = OpenProject(lUci)
+        Assert.Equal(1, lProject.attSpec.ListLandusesForAllReaches.Count)
+        Assert.True(lProject.WriteSpecFile(Path.Combine(Path.GetDirectoryName(lUci), "basin_template.lrtspec")))
+        Assert.True(lProject.CheckFlowRanges)
+    End Sub
+
+    <Fact>
     Public Sub ReportHasARowPerTargetedReachAndConstituent()
         Dim lProject As clsProject = OpenProject(CopySample())
         Dim lReport As String = Path.ChangeExtension(lProject.Name, "rpt")
@@ -122,6 +133,17 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub ApplyBmpTakesAViolatedDoTargetInAReachWithoutCbod()
+        Dim lProject As clsProject = OpenProject(CopySample())
+        Dim lReach10 As clsReach = lProject.attListRchres.ItemByKey(10)
+        lReach10.attLoads.Remove(Load(lProject, 10, "CBOD"))
+        Dim lDo As New clsLoadScenario(False) With {.attConstituent = "DO", .attThreshold = 5, .attTolerance = 0.5, .attBMPRACMax = 0.9, .IsTargeted = True, .attReach = lReach10}
+        lDo.RecordBMPEffect(0, 0, 4)
+        lReach10.attLoads.Add("DO", lDo)
+        Assert.True(lProject.SetupBMPs)
+    End Sub
+
+    <Fact>
     Public Sub RunModelLowersATreatedReachAndKeepsTheTrialEcho()
         Dim lProject As clsProject = OpenProject(CopySample())
         Dim lStart As Double = Load(lProject, 10, "SED").LoadConc
@@ -129,6 +151,13 @@ Public Class JobTests
         Assert.True(File.Exists(Path.ChangeExtension(lProject.Name, "ech")))
         Assert.True(Load(lProject, 10, "SED").LoadConc < lStart - 5)
         Assert.Equal(Load(lProject, 20, "CBOD").attBMPHistory(0).attLoadConc, Load(lProject, 20, "CBOD").LoadConc, 6)
+        Dim lAll As String = Path.ChangeExtension(lProject.Name, "all.rpt")
+        Assert.True(lProject.WriteReportFileAll(lAll, True))
+        Dim lAllLines() As String = File.ReadAllLines(lAll)
+        Assert.Equal({"C0", "C1", "BMPRAC1", "Achieved"}, lAllLines(0).Split(vbTab).Skip(5).ToArray)
+        Dim lSed10() As String = lAllLines.First(Function(aLine) aLine.StartsWith("10" & vbTab & "SED" & vbTab)).Split(vbTab)
+        Assert.Equal(Load(lProject, 10, "SED").LoadConc, Double.Parse(lSed10(6)), 0.001)
+        Assert.Equal(Load(lProject, 10, "SED").attBMPHistory.ItemByKey(1).attBMPFactor, Double.Parse(lSed10(7)), 6)
     End Sub
 
     <Fact>
@@ -187,6 +216,7 @@ Public Class JobTests
         Dim lProject As clsProject = OpenProject(CopySample())
         Assert.True(Trial(lProject) AndAlso Trial(lProject))
         Assert.True(lProject.WriteLogFile(Path.ChangeExtension(lProject.Name, "lrtini")))
+        File.AppendAllText(Path.ChangeExtension(lProject.Name, "lrtini"), vbLf & "10" & vbTab & "SED" & vbTab & "PSBR" & vbTab & "1" & vbTab & "NA" & vbTab & "0" & vbLf)
         Dim lSpec As String = Path.ChangeExtension(Path.Combine(Path.GetDirectoryName(lProject.Name), "basin.uci"), ".lrtspec")
         Logger.QueuedAnswers.Enqueue("No")
         Assert.Equal(1, OpenProject(lProject.Name, lSpec).TrialCountStart)

@@ -65,6 +65,7 @@ Public Class RuleTests
         Assert.Equal(0.0, clsUtil.FlowWeightedConc(Series(2), Series(0)))
         Assert.Equal(100.0, clsUtil.GeoMetricMean(Series(0, 10, 1000), lLog), 6)
         Assert.Equal(505.0, clsUtil.GeoMetricMean(Series(0, 10, 1000)), 6)
+        Assert.Equal(505.0, clsUtil.GeoMetricMean(Series(-1, 10, Double.NaN, 1000)), 6)
         Assert.Equal(1.5, clsUtil.GetChangePct({0, 1, 2}, {10, 8, 6}, 7), 6)
     End Sub
 
