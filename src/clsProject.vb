@@ -2417,8 +2417,8 @@ Public Class clsProject
         Dim lReachesIds As atcCollection = New atcCollection 'Reaches IDs list
 
         ' Reach ids come from the spec's reaches and constituents when a spec is loaded, with all
-        ' UCI reaches when it gives landuses for every reach, otherwise from all UCI reaches. Key and value are both the id, sorted. Neither source
-        ' gives an empty list.
+        ' UCI reaches when it gives landuses for every reach, otherwise from all UCI reaches. Key
+        ' and value are both the id, sorted. Neither source gives an empty list.
         If Not attSpec Is Nothing AndAlso SPECIsReady Then
             For Each lReach As clsReach In attSpec.ListReachesWithSpecs
                 'add rchres from spec's reach key 
