@@ -294,21 +294,21 @@ Public Class clsSpec
     End Sub
 
     ''' <summary>
-    ''' AREA line columns are reach list, land-use type, land-use ID and acres. A non-numeric ID or
-    ''' acreage makes Parse throw. The first line for a given type and ID wins, and later
-    ''' duplicates, even with different acres, are ignored.
+    ''' AREA line columns are reach list, land-use type, land-use ID and percent of area under BMP. A
+    ''' non-numeric ID or percent makes Parse throw. The first line for a given type and ID wins,
+    ''' and later duplicates, even with a different percent, are ignored.
     ''' </summary>
     Private Sub SpecifyArea(ByVal aSpec As String)
         Dim lSpecs() As String = aSpec.Split(vbTab)
         Dim lReachID As Integer = 0
 
-        Dim lModelRchrsStr As String = lSpecs(0) 'model reaches
+        Dim lModelRchrsStr As String = lSpecs(ColumnArea.C1Rchres) 'model reaches
         Dim lAllInModel As Boolean
         Dim lListModelRchrs As atcCollection = attProj.GetListOfRchres(lModelRchrsStr, lAllInModel) 'get list of reaches from the model
 
-        Dim lLU As String = lSpecs(1)
-        Dim lLuId As Integer = Integer.Parse(lSpecs(2))
-        Dim lAcres As Double = Double.Parse(lSpecs(3))
+        Dim lLU As String = lSpecs(ColumnArea.PI)
+        Dim lLuId As Integer = Integer.Parse(lSpecs(ColumnArea.LuId))
+        Dim lBmpPctArea As Double = Double.Parse(lSpecs(ColumnArea.C4BmpPctArea))
 
         ' When lAllInModel is set, the land use is kept once in ListLandusesForAllReaches instead
         ' of on each reach.
@@ -319,7 +319,7 @@ Public Class clsSpec
             Dim lKey As String = lLU.ToUpper & ":" & lLuId
             lBmpLU = ListLandusesForAllReaches.ItemByKey(lKey)
             If lBmpLU Is Nothing Then
-                lBmpLU = New clsBMPLanduse(lLuId, lAcres)
+                lBmpLU = New clsBMPLanduse(lLuId, lBmpPctArea)
                 lBmpLU.LanduseType = lLU.ToUpper
                 ListLandusesForAllReaches.Add(lKey, lBmpLU)
             End If
@@ -336,7 +336,7 @@ Public Class clsSpec
                 Dim lKey As String = lLU.ToUpper & lLuId
                 lBmpLU = lReach.attLanduses.ItemByKey(lKey)
                 If lBmpLU Is Nothing Then
-                    lBmpLU = New clsBMPLanduse(lLuId, lAcres)
+                    lBmpLU = New clsBMPLanduse(lLuId, lBmpPctArea)
                     lBmpLU.LanduseType = lLU.ToUpper
                     lReach.attLanduses.Add(lKey, lBmpLU)
                 End If
@@ -355,21 +355,21 @@ Public Class clsSpec
         Dim lSpecs() As String = aSpec.Split(vbTab)
         Dim lReachID As Integer = 0
 
-        Dim lModelRchrsStr As String = lSpecs(0) 'model reaches
+        Dim lModelRchrsStr As String = lSpecs(ColumnRemoval.C1Rchres) 'model reaches
         Dim lAllInModel As Boolean
         Dim lListModelRchrs As atcCollection = attProj.GetListOfRchres(lModelRchrsStr, lAllInModel) 'get list of reaches from the model
 
-        Dim lConstituent As String = lSpecs(1)
-        Dim lThreshold As Double = Double.Parse(lSpecs(2))
-        Dim lTolerance As Double = Double.Parse(lSpecs(3))
-        Dim lLimit As Double = Double.Parse(lSpecs(4))
+        Dim lConstituent As String = lSpecs(ColumnRemoval.C2Pollutant)
+        Dim lThreshold As Double = Double.Parse(lSpecs(ColumnRemoval.C3ThresholdConc))
+        Dim lTolerance As Double = Double.Parse(lSpecs(ColumnRemoval.C4Tolerance))
+        Dim lLimit As Double = Double.Parse(lSpecs(ColumnRemoval.C5BmpMaxRac))
         ' The flag is parsed as a Double first, so a value written as "1.0" is accepted before
         ' CInt rounds it.
-        Dim lLogTransInt As Integer = CInt(Double.Parse(lSpecs(5)))
+        Dim lLogTransInt As Integer = CInt(Double.Parse(lSpecs(ColumnRemoval.C6LogTransform)))
 
-        Dim lFlowMinPercentile As Double = 0.0
-        Dim lFlowMaxPercentile As Double = 100.0
-        Dim lFlowAsPercentile As String = "%"
+        Dim lFlowMin As Double = 0.0
+        Dim lFlowMax As Double = 100.0
+        Dim lFlowRangeType As String = "%"
         ' A flow range is only built when the minimum column parses and any given maximum also
         ' parses. A missing maximum keeps 100 and a missing unit keeps "%". For example, min "10"
         ' with max "90" gives FlowRange(10, 90, "%"), and min "10" alone gives FlowRange(10, 100,
@@ -377,24 +377,24 @@ Public Class clsSpec
         Dim lFlowParsed As Boolean = True
         Dim lFlowDataSizeString As String = ""
 
-        If lSpecs.Length > 6 AndAlso Not String.IsNullOrEmpty(lSpecs(6)) Then
-            If Double.TryParse(lSpecs(6), lFlowMinPercentile) Then
+        If lSpecs.Length > ColumnRemoval.C7FlowRangeLow AndAlso Not String.IsNullOrEmpty(lSpecs(ColumnRemoval.C7FlowRangeLow)) Then
+            If Double.TryParse(lSpecs(ColumnRemoval.C7FlowRangeLow), lFlowMin) Then
             Else : lFlowParsed = False
             End If
         Else : lFlowParsed = False
         End If
-        If lSpecs.Length > 7 AndAlso Not String.IsNullOrEmpty(lSpecs(7)) Then
-            If Double.TryParse(lSpecs(7), lFlowMaxPercentile) Then
+        If lSpecs.Length > ColumnRemoval.C8FlowRangeHigh AndAlso Not String.IsNullOrEmpty(lSpecs(ColumnRemoval.C8FlowRangeHigh)) Then
+            If Double.TryParse(lSpecs(ColumnRemoval.C8FlowRangeHigh), lFlowMax) Then
             Else : lFlowParsed = False
             End If
         End If
 
-        If lSpecs.Length > 8 AndAlso Not String.IsNullOrEmpty(lSpecs(8)) Then
-            lFlowAsPercentile = lSpecs(8).ToLower.Trim
+        If lSpecs.Length > ColumnRemoval.C9FlowRangeType AndAlso Not String.IsNullOrEmpty(lSpecs(ColumnRemoval.C9FlowRangeType)) Then
+            lFlowRangeType = lSpecs(ColumnRemoval.C9FlowRangeType).ToLower.Trim
         End If
 
-        If lSpecs.Length > 9 AndAlso Not String.IsNullOrEmpty(lSpecs(9)) Then
-            lFlowDataSizeString = lSpecs(9)
+        If lSpecs.Length > ColumnRemoval.C10FlowMinDatasetSize AndAlso Not String.IsNullOrEmpty(lSpecs(ColumnRemoval.C10FlowMinDatasetSize)) Then
+            lFlowDataSizeString = lSpecs(ColumnRemoval.C10FlowMinDatasetSize)
         End If
 
         'alert user about log transform (for non-bacteria)
@@ -440,7 +440,7 @@ Public Class clsSpec
                     .attIncludeAllLanduses = True
                     .IsTargeted = True
                     If lFlowParsed Then
-                        .attFlowRange = New FlowRange(lFlowMinPercentile, lFlowMaxPercentile, lFlowAsPercentile)
+                        .attFlowRange = New FlowRange(lFlowMin, lFlowMax, lFlowRangeType)
                         If Not String.IsNullOrEmpty(lFlowDataSizeString) Then
                             .attFlowRange.MinDatasetSizeText = lFlowDataSizeString
                         End If
@@ -475,7 +475,7 @@ Public Class clsSpec
                         .attReach = lReach
                         .IsTargeted = True
                         If lFlowParsed Then
-                            .attFlowRange = New FlowRange(lFlowMinPercentile, lFlowMaxPercentile, lFlowAsPercentile)
+                            .attFlowRange = New FlowRange(lFlowMin, lFlowMax, lFlowRangeType)
                             If Not String.IsNullOrEmpty(lFlowDataSizeString) Then
                                 .attFlowRange.MinDatasetSizeText = lFlowDataSizeString
                             End If
@@ -496,13 +496,13 @@ Public Class clsSpec
         Dim lSpecs() As String = aSpec.Split(vbTab)
         Dim lReachID As Integer = 0
 
-        Dim lModelRchrs As String = lSpecs(0) 'model reaches
+        Dim lModelRchrs As String = lSpecs(ColumnLock.C1Rchres) 'model reaches
         Dim lAllInModel As Boolean
         Dim lListModelRchrs As atcCollection = attProj.GetListOfRchres(lModelRchrs, lAllInModel) 'get list of reaches from the model
 
-        Dim lConstituent As String = lSpecs(1)
-        Dim lPerlndIdsText As String = lSpecs(2)
-        Dim lImplndIdsText As String = lSpecs(3)
+        Dim lConstituent As String = lSpecs(ColumnLock.C2Pollutant)
+        Dim lPerlndIdsText As String = lSpecs(ColumnLock.C3PerlndId)
+        Dim lImplndIdsText As String = lSpecs(ColumnLock.C4ImplndId)
 
         Dim lPerlndIds() As String
         Dim lPerlndId As Integer
@@ -606,10 +606,10 @@ Public Class clsSpec
     ''' </summary>
     Public Sub SpecifyPointSource(ByVal aSpec As String)
         Dim lSpecs() As String = aSpec.Split(vbTab)
-        Dim lDataSource As String = lSpecs(0) 'ex. "BASINS_WWTP"
-        Dim lID As Integer = Integer.Parse(lSpecs(1)) 'ex. 5873
-        Dim lRchID As Integer = Integer.Parse(lSpecs(2)) 'ex. 702
-        Dim lConsFlow As String = lSpecs(3) 'ex BOD/Flow
+        Dim lDataSource As String = lSpecs(ColumnPointSrc.C1PtSrc) 'ex. "BASINS_WWTP"
+        Dim lID As Integer = Integer.Parse(lSpecs(ColumnPointSrc.C2PtSrcId)) 'ex. 5873
+        Dim lRchID As Integer = Integer.Parse(lSpecs(ColumnPointSrc.C3TargetRchresId)) 'ex. 702
+        Dim lConsFlow As String = lSpecs(ColumnPointSrc.C4Pollutant) 'ex BOD/Flow
         Dim lConstituent As String = lConsFlow.Substring(0, lConsFlow.IndexOf("/"))
         Dim lFlow As String = lConsFlow.Substring(lConsFlow.IndexOf("/") + 1)
 
