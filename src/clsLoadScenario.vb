@@ -659,7 +659,7 @@ Public Class clsLoadScenario
         If Math.Abs(lDeltaBMP - 0.0) < 0.0001 Then 'If the deltaBMP is very close then accept it
             Return 0.0
         ElseIf lDeltaBMP < 0 Then
-            If Math.Abs(CDbl(lDeltaBMP)) > attTolerance Then
+            If Math.Abs(lDeltaBMP) > attTolerance Then
                 Dim lFirstLoadConc = lFirstBMP.attLoadConc
                 Dim lDeltaFirstLoadConc = lFirstLoadConc - lLoadConc
                 If attBMPStart IsNot Nothing Then

@@ -880,7 +880,7 @@ Public Class clsProject
             For Each landuse As clsBMPLanduse In attSpec.ListLandusesForAllReaches
                 ' Two key forms meet here: "P101" keys the reach's landuse collection and
                 ' "PERLND:101" keys the mass-link area lookups.
-                Dim k1 As String = landuse.LanduseType & CStr(landuse.LanduseId)
+                Dim k1 As String = landuse.LanduseType & landuse.LanduseId
                 'load one landuse which is presented in landuse spec of attSpec
                 Dim opn1 As String = ""
                 If landuse.LanduseType = "P" Then
@@ -888,11 +888,11 @@ Public Class clsProject
                 ElseIf landuse.LanduseType = "I" Then
                     opn1 = "IMPLND"
                 End If
-                Dim lookupLanduseKey As String = opn1 & ":" & CStr(landuse.LanduseId)
+                Dim lookupLanduseKey As String = opn1 & ":" & landuse.LanduseId
                 ' Only landuses that drain into the reach or its BMPRAC are copied; other spec
                 ' landuses are ignored for this reach.
                 If lNonBmpAreas.Keys.Contains(lookupLanduseKey) OrElse lBmpAreas.Keys.Contains(lookupLanduseKey) Then
-                    Dim landuseTmp = CType(rchres.attLanduses.ItemByKey(k1), clsBMPLanduse)
+                    Dim landuseTmp As clsBMPLanduse = rchres.attLanduses.ItemByKey(k1)
                     If landuseTmp Is Nothing Then 'does the collection have the landuse area loaded??? no
                         landuseTmp = New clsBMPLanduse(landuse.LanduseId, landuse.LandusePct4BMP)
                         landuseTmp.LanduseType = landuse.LanduseType
@@ -1693,10 +1693,10 @@ Public Class clsProject
     Public Function GetNewUCIFilename(ByVal aUCIName As String) As String
         Dim baseName As String = FilenameNoExt(aUCIName)
         Dim newCount As Integer = TrialCount + 1
-        Dim TrialCountstring As String = "_try" & CStr(TrialCount)
+        Dim TrialCountstring As String = "_try" & TrialCount
         ' Replace removes every occurrence of the current "_try#" suffix text from the base name.
         Dim baseNameMinusNumber As String = baseName.Replace(TrialCountstring, "")
-        Dim retUCI As String = baseNameMinusNumber & "_try" & CStr(newCount) & ".uci"
+        Dim retUCI As String = baseNameMinusNumber & "_try" & newCount & ".uci"
         ' An existing file for the next trial is deleted so the coming save starts fresh.
         If IO.File.Exists(retUCI) Then
             TryDelete(retUCI)
@@ -1859,7 +1859,7 @@ Public Class clsProject
         End If
 
         For Each lrch As Integer In lReachesIds
-            Dim lReach As clsReach = CType(attListRchres.ItemByKey(lrch), clsReach)
+            Dim lReach As clsReach = attListRchres.ItemByKey(lrch)
 
             Dim lReachIndex As Integer = OpnBlks("RCHRES").Ids.IndexOf(lReach.RchresOperation)
             Dim lOper As HspfOperation = OpnBlks("RCHRES").Ids.Item(lReachIndex)
@@ -2045,7 +2045,7 @@ Public Class clsProject
         Dim lIndex As Integer = 1
         If attShowStatus Then Logger.Status("Summarizing streamflow in reaches")
         For Each lrch As Integer In lReachesIds
-            Dim lReach As clsReach = CType(attListRchres.ItemByKey(lrch), clsReach)
+            Dim lReach As clsReach = attListRchres.ItemByKey(lrch)
 
             Dim lReachIndex As Integer = OpnBlks("RCHRES").Ids.IndexOf(lReach.RchresOperation)
             Dim lOper As HspfOperation = OpnBlks("RCHRES").Ids.Item(lReachIndex)
@@ -2116,7 +2116,7 @@ Public Class clsProject
         Dim lIndex As Integer = 1
         If attShowStatus Then Logger.Status("Checking flow range specification against streamflow in reaches")
         For Each lrchId As Integer In lReachesIds
-            Dim lReach As clsReach = CType(attListRchres.ItemByKey(lrchId), clsReach)
+            Dim lReach As clsReach = attListRchres.ItemByKey(lrchId)
             If lReach Is Nothing Then Continue For
 
             Dim lReachIndex As Integer = OpnBlks("RCHRES").Ids.IndexOf(lReach.RchresOperation)
@@ -2613,9 +2613,9 @@ Public Class clsProject
 
                             ' Achieved is 0 when the default member with -1 is True, otherwise 1.
                             If lLoad(-1) Then
-                                .Value(7) = CStr(0)
+                                .Value(7) = "0"
                             Else
-                                .Value(7) = CStr(1)
+                                .Value(7) = "1"
                             End If
                             .Value(8) = DoubleToString(lBMP_interval.attBMPFactor, 10, "0.000", , "#", 5)
                             .Value(9) = DoubleToString(lLoad.attBMPRACMax, 10, "0.000", , "#", 5)
@@ -2772,9 +2772,9 @@ Public Class clsProject
 
                         '' last field has the boolean
                         If lLoad(-1) Then
-                            .Value(lFieldNum) = CStr(0)
+                            .Value(lFieldNum) = "0"
                         Else
-                            .Value(lFieldNum) = CStr(1)
+                            .Value(lFieldNum) = "1"
                         End If
 
                         .CurrentRecord += 1
@@ -2894,9 +2894,9 @@ Public Class clsProject
 
                             Dim lLoad As clsLoadScenario = Nothing
                             If aPtSrc Then
-                                lLoad = CType(lRchres.attLoadsPS.ItemByKey(lSpecLoad.attConstituent), clsLoadScenario)
+                                lLoad = lRchres.attLoadsPS.ItemByKey(lSpecLoad.attConstituent)
                             Else
-                                lLoad = CType(lRchres.attLoads.ItemByKey(lSpecLoad.attConstituent), clsLoadScenario)
+                                lLoad = lRchres.attLoads.ItemByKey(lSpecLoad.attConstituent)
                             End If
 
                             If Not lLoad Is Nothing Then
@@ -3082,24 +3082,24 @@ Public Class clsProject
             ' loopLastLoopNum inclusive.
             For lColIndex As Integer = loopLastNum To loopLastLoopNum
                 BmpHistColCounter = lColIndex - loopLastNum + 1
-                tableresult.FieldName(ColCounter + BmpHistColCounter) = "BMP" & CStr(BmpHistColCounter)
+                tableresult.FieldName(ColCounter + BmpHistColCounter) = "BMP" & BmpHistColCounter
             Next
         End If
 
         If lNoPastBMP = True Then
             BmpHistColCounter = loopLastLoopNum - loopLastNum + 2
-            tableresult.FieldName(ColCounter + BmpHistColCounter) = "BMP" & CStr(BmpHistColCounter)
+            tableresult.FieldName(ColCounter + BmpHistColCounter) = "BMP" & BmpHistColCounter
         Else
             BmpHistColCounter = 1
-            tableresult.FieldName(ColCounter + BmpHistColCounter) = "BMP" & CStr(BmpHistColCounter)
+            tableresult.FieldName(ColCounter + BmpHistColCounter) = "BMP" & BmpHistColCounter
         End If
 
         If lNoPastBMP = True Then
             BmpHistColCounter = loopLastLoopNum - loopLastNum + 3
-            tableresult.FieldName(ColCounter + BmpHistColCounter) = "BMP" & CStr(BmpHistColCounter)
+            tableresult.FieldName(ColCounter + BmpHistColCounter) = "BMP" & BmpHistColCounter
         Else
             BmpHistColCounter = 2
-            tableresult.FieldName(ColCounter + BmpHistColCounter) = "BMP" & CStr(BmpHistColCounter)
+            tableresult.FieldName(ColCounter + BmpHistColCounter) = "BMP" & BmpHistColCounter
         End If
 
         ' Row 1 is always the LASTRUN row, holding the trial count and MaxRun. CheckIniNew reads
