@@ -56,12 +56,11 @@ Public Class frmMain
             'force the hspf engine to be in our path
             Environment.SetEnvironmentVariable("PATH", g_ProgramDir & ";" & Environment.GetEnvironmentVariable("PATH"))
             Dim HspfEnginePath As String = Path.Combine(g_ProgramDir, "hass_ent.dll")
-            Const LOAD_WITH_ALTERED_SEARCH_PATH = &H8
 
             ' LOAD_WITH_ALTERED_SEARCH_PATH makes Windows resolve the engine's own dependencies
             ' from the engine's folder rather than the exe's. A zero handle means the load failed,
             ' and End then stops the process at once, without the usual form shutdown.
-            Dim HspfLibrary As IntPtr = atcUtility.modFile.LoadLibraryEx(HspfEnginePath, IntPtr.Zero, CType(LOAD_WITH_ALTERED_SEARCH_PATH, atcUtility.modFile.LoadLibraryFlags))
+            Dim HspfLibrary As IntPtr = atcUtility.modFile.LoadLibraryEx(HspfEnginePath, IntPtr.Zero, atcUtility.modFile.LoadLibraryFlags.LOAD_WITH_ALTERED_SEARCH_PATH)
             If HspfLibrary = IntPtr.Zero Then
                 Logger.Msg("Missing HSPF Library at install location:" & vbCrLf & HspfEnginePath)
                 End
@@ -122,7 +121,7 @@ Public Class frmMain
         ' project created later gets the setting through the explicit call after its spec loads.
         Me.chkStatus.Checked = True
 
-        Me.Text = Me.Text & " Version 1.2 (June, 2021)"
+        Me.Text = Me.Text & " Version " & g_AppVersion & " (" & g_AppVersionDate & ")"
     End Sub
 
     Private Sub PopulateGrid()
