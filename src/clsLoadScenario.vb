@@ -750,8 +750,8 @@ Public Class clsLoadScenario
     ''' give (30 + 40)/100 = 0.7. If every landuse is locked, this is 0/0 and gives NaN.
     ''' </summary>
     Private Function BMPPctArea() As Double
-        Dim sum1 As Double = 0.0
-        Dim pctarea As Double = 0
+        Dim lBmpArea As Double = 0.0
+        Dim lTotalArea As Double = 0
 
 
         For Each lu As clsBMPLanduse In Me.attReach.attLanduses
@@ -759,13 +759,12 @@ Public Class clsLoadScenario
             Dim landuseId As String = lu.LanduseType & lu.LanduseId
             If attLockedLanduseIDs.Contains(landuseId) = False Then
                 Dim lArea As Double = attReach.AreaOfLanduseInReach(landuseId)
-                sum1 = sum1 + (lu.LandusePct4BMP / 100.0) * lArea
-                pctarea += lArea
+                lBmpArea = lBmpArea + (lu.LandusePct4BMP / 100.0) * lArea
+                lTotalArea += lArea
             End If
         Next lu
 
-        Dim lPctarea As Double = sum1 / pctarea
-        Return lPctarea
+        Return lBmpArea / lTotalArea
     End Function
 
     Private Function BMPRacAdjustedByArea(ByVal aBmpRac As Double) As Double

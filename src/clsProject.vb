@@ -563,7 +563,7 @@ Public Class clsProject
 
                             ' Column 2 holds the constituent name, used as the key into the
                             ' reach's loads.
-                            Dim lTargetThreshold As String = .Value(2) 'constituent name
+                            Dim lConstituent As String = .Value(2) 'constituent name
 
                             ' The LASTRUN row sets TrialCountStart. Rows after it record their
                             ' effects at that trial number, so it must be read first, as WriteLog
@@ -582,11 +582,12 @@ Public Class clsProject
                                 End If
                             Else
                                 Dim lLoad As Double
-                                Dim lPointSrcThreshold As Double
-                                Dim lBackgroundFlow As Double
-                                Dim lBackgroundLoad As Double
-                                Dim lAppliedFlowReducedFraction As Double
-                                Dim lAppliedLoadingReducedFraction As Double
+                                Dim lLastConc As Double
+                                Dim lBMPStartRAC As Double
+                                Dim lBMPStartConc As Double
+                                Dim lNextLastBMPRAC As Double
+                                Dim lNextLastConc As Double
+                                Dim lLastBMPRAC As Double
                                 Dim lRchresId As Integer
                                 Dim lReach As clsReach
                                 Dim lLoadSpec As clsLoadScenario = Nothing
@@ -603,9 +604,9 @@ Public Class clsProject
                                         'no reach, nothing to do
                                     Else
                                         If lIsPtSrc Then
-                                            lLoadSpec = lReach.attLoadsPS.ItemByKey(lTargetThreshold)
+                                            lLoadSpec = lReach.attLoadsPS.ItemByKey(lConstituent)
                                         Else
-                                            lLoadSpec = lReach.attLoads.ItemByKey(lTargetThreshold)
+                                            lLoadSpec = lReach.attLoads.ItemByKey(lConstituent)
                                         End If
 
                                         If lLoadSpec IsNot Nothing Then
@@ -618,19 +619,19 @@ Public Class clsProject
                                                 ' 8 and 9) are recorded at trial TrialCountStart-1.
                                                 ' They are skipped when TrialCountStart is 0 or
                                                 ' less.
-                                                If Double.TryParse(.Value(8), lBackgroundLoad) AndAlso Double.TryParse(.Value(9), lBackgroundFlow) Then 'BACKGROUND FLOW AND LOAD PROVIDED OVERRIDES any
+                                                If Double.TryParse(.Value(8), lNextLastConc) AndAlso Double.TryParse(.Value(9), lNextLastBMPRAC) Then 'NEXT-TO-LAST CONCENTRATION AND BMPRAC PROVIDED OVERRIDES any
                                                     'previously resulted conditions (explicit override)
-                                                    If TrialCountStart > 0 Then lLoadSpec.RecordBMPEffect(TrialCountStart - 1, lBackgroundFlow, lBackgroundLoad) 'Load with reduction              
+                                                    If TrialCountStart > 0 Then lLoadSpec.RecordBMPEffect(TrialCountStart - 1, lNextLastBMPRAC, lNextLastConc) 'Load with reduction              
                                                 End If
 
                                                 ' The last concentration and factor (columns 4 and
                                                 ' 5) are recorded at trial TrialCountStart. The
                                                 ' factor also becomes the active BMPRAC for the next
                                                 ' trial.
-                                                If Double.TryParse(.Value(4), lAppliedLoadingReducedFraction) AndAlso Double.TryParse(.Value(5), lAppliedFlowReducedFraction) Then 'load with reduction
+                                                If Double.TryParse(.Value(4), lLastConc) AndAlso Double.TryParse(.Value(5), lLastBMPRAC) Then 'load with reduction
                                                     If TrialCountStart > 0 Then
-                                                        lLoadSpec.RecordBMPEffect(TrialCountStart, lAppliedFlowReducedFraction, lAppliedLoadingReducedFraction)
-                                                        lLoadSpec.attBMPRacActive = lAppliedFlowReducedFraction
+                                                        lLoadSpec.RecordBMPEffect(TrialCountStart, lLastBMPRAC, lLastConc)
+                                                        lLoadSpec.attBMPRacActive = lLastBMPRAC
                                                     End If
                                                 End If
 
@@ -638,16 +639,16 @@ Public Class clsProject
                                                 ' column 7 has to parse; it restores MFact0. For
                                                 ' in-stream loads columns 6 and 7 restore the BMP
                                                 ' start concentration and factor.
-                                                If (Double.TryParse(.Value(6), lPointSrcThreshold) OrElse lIsPtSrc) AndAlso Double.TryParse(.Value(7), lAppliedLoadingReducedFraction) Then
+                                                If (Double.TryParse(.Value(6), lBMPStartConc) OrElse lIsPtSrc) AndAlso Double.TryParse(.Value(7), lBMPStartRAC) Then
                                                     If lIsPtSrc Then
-                                                        lLoadSpec.attPointSourceMFact0 = lAppliedLoadingReducedFraction
+                                                        lLoadSpec.attPointSourceMFact0 = lBMPStartRAC
                                                         'reduction of the initial concentration
                                                     Else
                                                         If lLoadSpec.attBMPStart Is Nothing Then
-                                                            lLoadSpec.attBMPStart = New BmpEffect(lAppliedLoadingReducedFraction, lPointSrcThreshold)
+                                                            lLoadSpec.attBMPStart = New BmpEffect(lBMPStartRAC, lBMPStartConc)
                                                         Else
-                                                            lLoadSpec.attBMPStart.attBMPFactor = lAppliedLoadingReducedFraction
-                                                            lLoadSpec.attBMPStart.attLoadConc = lPointSrcThreshold
+                                                            lLoadSpec.attBMPStart.attBMPFactor = lBMPStartRAC
+                                                            lLoadSpec.attBMPStart.attLoadConc = lBMPStartConc
                                                         End If
                                                     End If
                                                 End If
@@ -732,7 +733,7 @@ Public Class clsProject
                             Dim lReachConstit As String = .Value(ConstiColt)
                             Dim lReachtype As String = .Value(TypeColt)
 
-                            Dim lconstiConditionHistDict As BmpEffect = Nothing
+                            Dim lBaseCondition As BmpEffect = Nothing
                             Dim lprevlineCondition As BmpEffect = Nothing
                             Dim lcondition As BmpEffect = Nothing
 
@@ -774,13 +775,13 @@ Public Class clsProject
                                             End If
 
                                             lStartingValue = 0.0
-                                            lconstiConditionHistDict = lLoadSpec.attBMPHistory(0)
+                                            lBaseCondition = lLoadSpec.attBMPHistory(0)
                                             If Double.TryParse(.Value(startBMPColt), lStartingValue) Then
-                                                If lconstiConditionHistDict Is Nothing Then
-                                                    lconstiConditionHistDict = New BmpEffect(lStartingValue, 0.0)
-                                                    lLoadSpec.attBMPHistory.Add(0, lconstiConditionHistDict)
+                                                If lBaseCondition Is Nothing Then
+                                                    lBaseCondition = New BmpEffect(lStartingValue, 0.0)
+                                                    lLoadSpec.attBMPHistory.Add(0, lBaseCondition)
                                                 Else
-                                                    lconstiConditionHistDict.attBMPFactor = lStartingValue
+                                                    lBaseCondition.attBMPFactor = lStartingValue
                                                 End If
                                             End If
 
@@ -788,11 +789,11 @@ Public Class clsProject
                                             ' last column maps to TrialCountStart. Example: 10
                                             ' fields with TrialCountStart 5 maps columns 7, 8, 9
                                             ' and 10 to trials 2, 3, 4 and 5.
-                                            Dim traillastLoopNum As Integer
+                                            Dim lTrialNumber As Integer
                                             Dim ncol As Integer = .NumFields - startBMPColt
                                             For colindx As Integer = startBMPColt + 1 To .NumFields
-                                                traillastLoopNum = TrialCountStart - ncol + (colindx - startBMPColt)
-                                                lcondition = lLoadSpec.attBMPHistory.ItemByKey(traillastLoopNum)
+                                                lTrialNumber = TrialCountStart - ncol + (colindx - startBMPColt)
+                                                lcondition = lLoadSpec.attBMPHistory.ItemByKey(lTrialNumber)
                                                 ' An entry missing from the history is added only
                                                 ' when its cell parses as a number, so
                                                 ' "LastRunInComp" and "-" cells leave gaps rather
@@ -800,7 +801,7 @@ Public Class clsProject
                                                 If lcondition Is Nothing Then
                                                     lcondition = New BmpEffect(0.0, 0.0)
                                                     If Double.TryParse(.Value(colindx), lcondition.attBMPFactor) Then
-                                                        lLoadSpec.attBMPHistory.Add(traillastLoopNum, lcondition)
+                                                        lLoadSpec.attBMPHistory.Add(lTrialNumber, lcondition)
                                                     End If
                                                 Else
                                                     Double.TryParse(.Value(colindx), lcondition.attBMPFactor)
@@ -818,21 +819,21 @@ Public Class clsProject
                                             End If
 
                                             lStartvalue = 0.0
-                                            lconstiConditionHistDict = lLoadSpec.attBMPHistory(0)
+                                            lBaseCondition = lLoadSpec.attBMPHistory(0)
                                             If Double.TryParse(.Value(startBMPColt), lStartvalue) Then
-                                                If lconstiConditionHistDict Is Nothing Then
-                                                    lconstiConditionHistDict = New BmpEffect(0.0, lStartvalue)
-                                                    lLoadSpec.attBMPHistory.Add(0, lconstiConditionHistDict)
+                                                If lBaseCondition Is Nothing Then
+                                                    lBaseCondition = New BmpEffect(0.0, lStartvalue)
+                                                    lLoadSpec.attBMPHistory.Add(0, lBaseCondition)
                                                 Else
-                                                    lconstiConditionHistDict.attLoadConc = lStartvalue
+                                                    lBaseCondition.attLoadConc = lStartvalue
                                                 End If
                                             End If
 
-                                            Dim traillastLoopNum As Integer
+                                            Dim lTrialNumber As Integer
                                             Dim ncol As Integer = .NumFields - startBMPColt
                                             For colindx As Integer = startBMPColt + 1 To .NumFields
-                                                traillastLoopNum = TrialCountStart - ncol + (colindx - startBMPColt)
-                                                lcondition = lLoadSpec.attBMPHistory.ItemByKey(traillastLoopNum)
+                                                lTrialNumber = TrialCountStart - ncol + (colindx - startBMPColt)
+                                                lcondition = lLoadSpec.attBMPHistory.ItemByKey(lTrialNumber)
                                                 ' Concentration cells for trials with no BR entry
                                                 ' are dropped.
                                                 If lcondition IsNot Nothing Then
@@ -880,23 +881,23 @@ Public Class clsProject
             For Each landuse As clsBMPLanduse In attSpec.ListLandusesForAllReaches
                 ' Two key forms meet here: "P101" keys the reach's landuse collection and
                 ' "PERLND:101" keys the mass-link area lookups.
-                Dim k1 As String = landuse.LanduseType & landuse.LanduseId
+                Dim lLanduseKey As String = landuse.LanduseType & landuse.LanduseId
                 'load one landuse which is presented in landuse spec of attSpec
-                Dim opn1 As String = ""
+                Dim lOpnName As String = ""
                 If landuse.LanduseType = "P" Then
-                    opn1 = "PERLND"
+                    lOpnName = "PERLND"
                 ElseIf landuse.LanduseType = "I" Then
-                    opn1 = "IMPLND"
+                    lOpnName = "IMPLND"
                 End If
-                Dim lookupLanduseKey As String = opn1 & ":" & landuse.LanduseId
+                Dim lookupLanduseKey As String = lOpnName & ":" & landuse.LanduseId
                 ' Only landuses that drain into the reach or its BMPRAC are copied; other spec
                 ' landuses are ignored for this reach.
                 If lNonBmpAreas.Keys.Contains(lookupLanduseKey) OrElse lBmpAreas.Keys.Contains(lookupLanduseKey) Then
-                    Dim landuseTmp As clsBMPLanduse = rchres.attLanduses.ItemByKey(k1)
+                    Dim landuseTmp As clsBMPLanduse = rchres.attLanduses.ItemByKey(lLanduseKey)
                     If landuseTmp Is Nothing Then 'does the collection have the landuse area loaded??? no
                         landuseTmp = New clsBMPLanduse(landuse.LanduseId, landuse.LandusePct4BMP)
                         landuseTmp.LanduseType = landuse.LanduseType
-                        rchres.attLanduses.Add(k1, landuseTmp)
+                        rchres.attLanduses.Add(lLanduseKey, landuseTmp)
                     Else 'reset landuse pct (used landuse 's area minus applied BMP area ...percent of its current area )
                         ' An existing entry keeps its object but takes the global BMP percentage.
                         landuseTmp.LandusePct4BMP = landuse.LandusePct4BMP
@@ -936,19 +937,19 @@ Public Class clsProject
             ' Reaches not listed in the spec keep every point source and the global settings only.
             If Not lrchresSPEC Is Nothing Then
                 For Each lUseSpec As clsBMPLanduse In lrchresSPEC.attLanduses
-                    Dim k1 As String = lUseSpec.LanduseType & lUseSpec.LanduseId.ToString
-                    Dim opn1 As String = ""
+                    Dim lLanduseKey As String = lUseSpec.LanduseType & lUseSpec.LanduseId.ToString
+                    Dim lOpnName As String = ""
                     If lUseSpec.LanduseType = "P" Then
-                        opn1 = "PERLND"
+                        lOpnName = "PERLND"
                     ElseIf lUseSpec.LanduseType = "I" Then
-                        opn1 = "IMPLND"
+                        lOpnName = "IMPLND"
                     End If
-                    Dim lookupLanduseKeys As String = opn1 & ":" & lUseSpec.LanduseId
+                    Dim lookupLanduseKeys As String = lOpnName & ":" & lUseSpec.LanduseId
                     ' A reach-specific landuse is added only when no entry of that key exists, so
                     ' an entry set from the global list keeps the global percentage.
-                    If (lNonBmpAreas.Keys.Contains(lookupLanduseKeys) OrElse (lBmpAreas.Keys.Contains(lookupLanduseKeys))) AndAlso Not rchres.attLanduses.Keys.Contains(k1) Then
+                    If (lNonBmpAreas.Keys.Contains(lookupLanduseKeys) OrElse (lBmpAreas.Keys.Contains(lookupLanduseKeys))) AndAlso Not rchres.attLanduses.Keys.Contains(lLanduseKey) Then
                         'If the spec-defined landuse usage was not covered already in an earlier step
-                        rchres.attLanduses.Add(k1, lUseSpec)
+                        rchres.attLanduses.Add(lLanduseKey, lUseSpec)
                     End If
                 Next
 
@@ -1122,7 +1123,7 @@ Public Class clsProject
         End If
 
         Dim lIsFinished As Boolean = True
-        Dim clLoadPointSourceGlobPass As New atcCollection
+        Dim lLoadsAtBMPMax As New atcCollection
 
         For Each lOpn As HspfOperation In UpstreamTargets
             Dim lrchSpec As clsReach = Me.attSpec.ListReachesWithSpecs.ItemByKey(lOpn.Id)
@@ -1172,7 +1173,7 @@ Public Class clsProject
                             End Select
                         Else
                             ' all bmp is used ... does it have point sources with loads that need to be considered
-                            clLoadPointSourceGlobPass.Add(lclsLoad.attConstituent, lclsLoad)
+                            lLoadsAtBMPMax.Add(lclsLoad.attConstituent, lclsLoad)
                         End If
                     Else ' CHECK IF SPECIFICATION IS TO STOP LOADING P BMP WHEN OVERAPPLIED
                         ' In reaches without flow reduction, an over-applied BMP still in use
@@ -1193,21 +1194,21 @@ Public Class clsProject
                 If lIsFinished Then
                     ' Point sources are considered only when every in-stream test passed and some
                     ' constituent is at its BMP maximum.
-                    If clLoadPointSourceGlobPass.Count > 0 Then
+                    If lLoadsAtBMPMax.Count > 0 Then
                         For Each pointSrc As clsLoadScenario In lClRchSpec.attLoadsPS
-                            Dim constis As String = FindMatchingTargetConstituent(pointSrc, "")
-                            If clLoadPointSourceGlobPass.Keys.Contains(constis) AndAlso pointSrc.IsPointSource Then 'the constituent is involved in a polygonal load for the reach
+                            Dim lStreamConstituent As String = FindMatchingTargetConstituent(pointSrc, "")
+                            If lLoadsAtBMPMax.Keys.Contains(lStreamConstituent) AndAlso pointSrc.IsPointSource Then 'the constituent is involved in a polygonal load for the reach
                                 Dim ptSrclastCondition As BmpEffect = pointSrc.attBMPHistory(pointSrc.attBMPHistory.Count - 1)
                                 ' A last factor within 0.0001 of zero means the point source is
                                 ' fully switched off. Its reduction flag is cleared when the
                                 ' stream concentration is still above threshold.
                                 If Math.Abs(ptSrclastCondition.attBMPFactor - 0.0) < 0.0001 Then 'ptSrc has been turned off
-                                    Dim lStreamLoad As clsLoadScenario = lClRchSpec.attLoads.ItemByKey(constis)
+                                    Dim lStreamLoad As clsLoadScenario = lClRchSpec.attLoads.ItemByKey(lStreamConstituent)
                                     If lStreamLoad Is Nothing Then
-                                        Logger.Dbg("ERROR: PtSrc:" & pointSrc.attConstituent & "(" & constis & ")" & " has no matching load in stream.")
+                                        Logger.Dbg("ERROR: PtSrc:" & pointSrc.attConstituent & "(" & lStreamConstituent & ")" & " has no matching load in stream.")
                                     Else
-                                        Dim lconstiLasConditCheck As BmpEffect = lStreamLoad.attBMPHistory.ItemByKey(lStreamLoad.attBMPHistory.Count - 1)
-                                        If lconstiLasConditCheck.attLoadConc > lStreamLoad.attThreshold Then
+                                        Dim lStreamLastCondition As BmpEffect = lStreamLoad.attBMPHistory.ItemByKey(lStreamLoad.attBMPHistory.Count - 1)
+                                        If lStreamLastCondition.attLoadConc > lStreamLoad.attThreshold Then
                                             pointSrc.attApplyPointSourceReduction = False
                                         End If
                                     End If
@@ -1230,7 +1231,7 @@ Public Class clsProject
 
 
                 ' The collected constituents belong to one reach and are emptied before the next.
-                clLoadPointSourceGlobPass.Clear()
+                lLoadsAtBMPMax.Clear()
             End If 'all targeted constituent in rchres upstream
         Next
         Return lIsFinished
@@ -1295,22 +1296,22 @@ Public Class clsProject
                 Next
 
                 If TargetRchresPrev Is Nothing Then TargetRchresPrev = New atcCollection
-                Dim lisSameTarget As Boolean = False
-                ' lisSameTarget is set True when the queued reach set differs from the previous
+                Dim lTargetsChanged As Boolean = False
+                ' lTargetsChanged is set True when the queued reach set differs from the previous
                 ' trial's. Only then is the list stored and logged, so unchanged queues are not
                 ' repeated in the log.
                 If TargetRchresPrev.Count = 0 OrElse TargetRchresPrev.Count <> lTargetRchTrial.Count Then
-                    lisSameTarget = True
+                    lTargetsChanged = True
                 Else
                     For Each lKey As Integer In lTargetRchTrial.Keys
                         If TargetRchresPrev.ItemByKey(lKey) Is Nothing Then
-                            lisSameTarget = True
+                            lTargetsChanged = True
                             Exit For
                         End If
                     Next
                 End If
 
-                If lisSameTarget Then
+                If lTargetsChanged Then
                     TargetRchresPrev.Clear()
                     For Each rchres As clsReach In lqueueOpn
                         If Not TargetRchresPrev.Keys.Contains(rchres.attId) Then
@@ -1369,7 +1370,6 @@ Public Class clsProject
     ''' </summary>
     Private Function ReportEndofRun(Optional ByVal aMsg As String = "") As String
         Dim lTextReport As New System.Text.StringBuilder
-        Dim Rchid As Integer
         Dim lUniqueRchs As New atcCollection
         Dim lUniqueCons As New atcCollection
         Dim lUniqueConsMax As New atcCollection
@@ -1388,7 +1388,6 @@ Public Class clsProject
 
                             lUniqueRchs.Add(lread.attReach.attId)
                         End If
-                        Rchid += 1
 
 
                         If Not lUniqueCons.Keys.Contains(lread.attConstituent) Then
@@ -1453,19 +1452,19 @@ Public Class clsProject
         For Each rchres As clsReach In attListRchres
             If rchres.IsInViolation Then
                 'find all unprocessed upstream bmp targetable reaches
-                Dim lNoUpstreamViolation As Boolean = False
+                Dim lUpstreamViolation As Boolean = False
 
                 Dim tmpOpns As atcCollection = FindUpstreamOpns(rchres.RchresOperation, False)
 
                 For Each tmprch As HspfOperation In tmpOpns
                     Dim lrch2 As clsReach = attListRchres.ItemByKey(tmprch.Id)
                     If lrch2.IsInViolation Then
-                        lNoUpstreamViolation = True
+                        lUpstreamViolation = True
                         Exit For
                     End If
                 Next
 
-                If lNoUpstreamViolation = False Then
+                If lUpstreamViolation = False Then
                     'no upstream violation, so use this one.
                     NewQ.Add(rchres.attId, rchres)
                 Else
@@ -1486,16 +1485,16 @@ Public Class clsProject
     ''' </summary>
     Private Function GetTargetRchres() As atcCollection
         Dim lTargetRchresOpnColl As New atcCollection
-        Dim lTargetableReach As Boolean
+        Dim lReachFinished As Boolean
 
         For Each lRchresSpec As clsReach In attSpec.ListReachesWithSpecs
             If Not lRchresSpec.IsTargeted Then Continue For
 
             'If all upstream reaches are finished, check whether this reach is ready for a bmp application
             If UpstreamFinished(lRchresSpec, True) = True Then
-                lTargetableReach = UpstreamFinished(lRchresSpec, False)
+                lReachFinished = UpstreamFinished(lRchresSpec, False)
 
-                If lTargetableReach = False Then 'this reach is not finished, so use this one.
+                If lReachFinished = False Then 'this reach is not finished, so use this one.
                     lTargetRchresOpnColl.Add(lRchresSpec)
                 Else
                     'all targeted constituents of this reach are finished, skip it.
@@ -1629,17 +1628,17 @@ Public Class clsProject
     ''' </summary>
     Private Function ProblemInEch() As Boolean
         Dim lUciFolder As String = IO.Path.GetDirectoryName(Name)
-        Dim lMessageWDMFilename As String = ""                'file name of the echo file
+        Dim lEchoFilename As String = ""                'file name of the echo file
         With FilesBlock
             For lFileIndex As Integer = 0 To .Count - 1
                 If .Value(lFileIndex).Typ = "MESSU" Then
-                    lMessageWDMFilename = .Value(lFileIndex).Name.Trim
+                    lEchoFilename = .Value(lFileIndex).Name.Trim
                     Exit For
                 End If
             Next
         End With
-        If Not String.IsNullOrEmpty(lMessageWDMFilename) Then
-            lMessageWDMFilename = IO.Path.Combine(lUciFolder, lMessageWDMFilename)
+        If Not String.IsNullOrEmpty(lEchoFilename) Then
+            lEchoFilename = IO.Path.Combine(lUciFolder, lEchoFilename)
         Else
             'Error
             Return True
@@ -1655,7 +1654,7 @@ Public Class clsProject
                 ' termination text must fall within that width.
                 .FieldLength(1) = 67
                 .FieldStart(1) = 1
-                If .OpenFile(lMessageWDMFilename) Then
+                If .OpenFile(lEchoFilename) Then
 
 
                     Dim lMsgCount As Integer = .NumRecords
@@ -1826,34 +1825,34 @@ Public Class clsProject
         atcDataManager.Clear() ' empty datasource
 
         ' -99 stays in the file when the spec collection is absent or its value does not parse.
-        Dim lThreshold_Tolerence As Double = -99.0
-        Dim lThresholdMaxBMPRAC As Double = -99.0
+        Dim lToleranceFraction As Double = -99.0
+        Dim lMaxBMPRAC As Double = -99.0
 
         'SPEC CON INFO:Get tolerance value % to be incorporated in the SPECs
         If Not aSpec Is Nothing Then
             ' The tolerance is entered as a percentage and stored as a fraction. Example: 20
             ' becomes 0.2, and a flow-weighted concentration of 1.5 then gets a tolerance of 0.3.
             ' Values outside 0 to 100 fall back to 0.1.
-            If Double.TryParse(aSpec.ItemByKey("Tolerance% (0-100%)").ToString(), lThreshold_Tolerence) Then
-                If lThreshold_Tolerence < 0 Or lThreshold_Tolerence > 100 Then
-                    lThreshold_Tolerence = 0.1
+            If Double.TryParse(aSpec.ItemByKey("Tolerance% (0-100%)").ToString(), lToleranceFraction) Then
+                If lToleranceFraction < 0 Or lToleranceFraction > 100 Then
+                    lToleranceFraction = 0.1
                 Else
-                    lThreshold_Tolerence /= 100
+                    lToleranceFraction /= 100
                 End If
             Else
-                lThreshold_Tolerence = -99.0
+                lToleranceFraction = -99.0
             End If
 
             ' Maximum BMPRAC must lie in (0, 1]. Zero or less becomes 0.9 and anything above 1
             ' becomes 1.0.
-            If Double.TryParse(aSpec.ItemByKey("Maximum BMPRAC (>0 and <=1)").ToString(), lThresholdMaxBMPRAC) Then
-                If lThresholdMaxBMPRAC <= 0 Then
-                    lThresholdMaxBMPRAC = 0.9
-                ElseIf lThresholdMaxBMPRAC > 1 Then
-                    lThresholdMaxBMPRAC = 1.0
+            If Double.TryParse(aSpec.ItemByKey("Maximum BMPRAC (>0 and <=1)").ToString(), lMaxBMPRAC) Then
+                If lMaxBMPRAC <= 0 Then
+                    lMaxBMPRAC = 0.9
+                ElseIf lMaxBMPRAC > 1 Then
+                    lMaxBMPRAC = 1.0
                 End If
             Else
-                lThresholdMaxBMPRAC = -99.0
+                lMaxBMPRAC = -99.0
             End If
 
         End If
@@ -1906,13 +1905,13 @@ Public Class clsProject
                                         ' A negative result is logged and no spec row is written
                                         ' for it.
                                         If lFlowWeightedConc >= 0 Then
-                                            Dim lTolerance_Value As Double = lFlowWeightedConc * lThreshold_Tolerence
+                                            Dim lTolerance_Value As Double = lFlowWeightedConc * lToleranceFraction
                                             Dim lToleranceValueStr As String = DoubleToString(lTolerance_Value, 10, "0.000", , "#", 5)
                                             lTextReport.AppendLine(lOper.Id & vbTab & _
                                                                    lColName & vbTab & _
                                                                    DoubleToString(lFlowWeightedConc, 10, "0.0000", , "#", 5) & vbTab & _
                                                                    lToleranceValueStr & vbTab & _
-                                                                   lThresholdMaxBMPRAC & vbTab & _
+                                                                   lMaxBMPRAC & vbTab & _
                                                                    "0" & vbTab & _
                                                                    DoubleToString(lMinFlow, 10, "0.0000", , "#", 5) & vbTab & _
                                                                    DoubleToString(lMaxFlow, 10, "0.0000", , "#", 5) & vbTab & _
@@ -1928,13 +1927,13 @@ Public Class clsProject
                                 End If
 
                             Else
-                                Dim lThreshold As Double = lThresholdMaxBMPRAC
+                                Dim lConstituentMaxBMPRAC As Double = lMaxBMPRAC
                                 ' Only BACT connections sourced from DQAL are listed; other BACT
                                 ' outputs are skipped.
                                 If lConnection.Target.Member = "BACT" AndAlso Not lConnection.Source.Member = "DQAL" Then Continue For 'excludes BACT-REF
                                 ' Sediment constituents always get a maximum BMPRAC of 0.999,
                                 ' whatever the entered value.
-                                If lConnection.Target.Member.ToLower.StartsWith("sed") Then lThreshold = 0.999
+                                If lConnection.Target.Member.ToLower.StartsWith("sed") Then lConstituentMaxBMPRAC = 0.999
 
                                 Dim lTargetLoadLabel As String = lOper.Id & ":" & lConnection.Target.Member
                                 Dim lTargetConcId As Integer = lConnection.Target.VolId
@@ -1981,7 +1980,7 @@ Public Class clsProject
                                         lsingleTserFlow = Nothing
                                         lsingleTser = Nothing
                                         If lConc >= 0 Then
-                                            Dim lTolerance_Value As Double = lConc * lThreshold_Tolerence
+                                            Dim lTolerance_Value As Double = lConc * lToleranceFraction
                                             Dim lToleranceValueStr As String = DoubleToString(lTolerance_Value, 10, "0.000", , "#", 5)
                                             ' Constituent rows stop after the Log column; only the
                                             ' FLOW row carries MinFlow, MaxFlow and FlowRangeType.
@@ -1989,7 +1988,7 @@ Public Class clsProject
                                                                    lColName & vbTab & _
                                                                    DoubleToString(lConc, 10, "0.0000", , "#", 5) & vbTab & _
                                                                    lToleranceValueStr & vbTab & _
-                                                                   lThreshold & vbTab & _
+                                                                   lConstituentMaxBMPRAC & vbTab & _
                                                                    lLogTrans)
 
                                         Else
@@ -2179,7 +2178,7 @@ Public Class clsProject
         Dim lTextReport As New System.Text.StringBuilder
         lTextReport.AppendLine("AREA")
         lTextReport.AppendLine("Rchres" & vbTab & "p/i" & vbTab & "landuse_id" & vbTab & "%bmp_area***" & vbTab & "totalArea")
-        Dim their_values As String
+        Dim lRow As String
 
         'specific constituents of interest
         Dim lListRchresIds As atcCollection = GetSpecFileReachesList()
@@ -2188,14 +2187,14 @@ Public Class clsProject
             Return ""
         End If
 
-        Dim P_norm As New atcCollection
-        Dim I_norm As New atcCollection
+        Dim lPerlndIds As New atcCollection
+        Dim lImplndIds As New atcCollection
 
         For Each lOperID As Integer In lListRchresIds
             Logger.Status("Getting landuse areas for rchres: " & lOperID)
             ' This equals the reach id, so a landuse draining through a BMPRAC is attributed to a
             ' reach only when the BMPRAC shares that reach's id.
-            Dim lOperIDPlusOneStart As Integer = lOperID
+            Dim lBmpracId As Integer = lOperID
             For lMLIndex As Integer = 0 To Connections.Count - 1
                 With Connections(lMLIndex)
                     'collect pervious landuse ids
@@ -2203,10 +2202,10 @@ Public Class clsProject
                         ' VB gives And precedence over Or. The condition matches a mass-link into
                         ' RCHRES lOperID, or into a BMPRAC with the same id, and in both cases
                         ' requires a PERLND source.
-                        If (.Target.Opn.Id = lOperID And .Target.Opn.Name = "RCHRES" Or .Target.Opn.Id = lOperIDPlusOneStart And .Target.Opn.Name = "BMPRAC") _
+                        If (.Target.Opn.Id = lOperID And .Target.Opn.Name = "RCHRES" Or .Target.Opn.Id = lBmpracId And .Target.Opn.Name = "BMPRAC") _
                            And .Source.Opn.Name = "PERLND" Then
-                            If Not P_norm.Contains(.Source.Opn.Id) Then
-                                P_norm.Add(.Source.Opn.Id)
+                            If Not lPerlndIds.Contains(.Source.Opn.Id) Then
+                                lPerlndIds.Add(.Source.Opn.Id)
                             End If
                         End If
                     End If
@@ -2217,44 +2216,44 @@ Public Class clsProject
                 With Connections(lMLIndex)
                     'collect impervious landuse ids
                     If .Typ = 3 Then
-                        If (.Target.Opn.Id = lOperID And .Target.Opn.Name = "RCHRES" Or .Target.Opn.Id = lOperIDPlusOneStart And .Target.Opn.Name = "BMPRAC") _
+                        If (.Target.Opn.Id = lOperID And .Target.Opn.Name = "RCHRES" Or .Target.Opn.Id = lBmpracId And .Target.Opn.Name = "BMPRAC") _
                            And .Source.Opn.Name = "IMPLND" Then
-                            If Not I_norm.Contains(.Source.Opn.Id) Then
-                                I_norm.Add(.Source.Opn.Id)
+                            If Not lImplndIds.Contains(.Source.Opn.Id) Then
+                                lImplndIds.Add(.Source.Opn.Id)
                             End If
                         End If
                     End If
                 End With
             Next
 
-            Dim tmpKey As String = ""
-            Dim tmpArea As Double = 0.0
+            Dim lLanduseKey As String = ""
+            Dim lArea As Double = 0.0
 
-            For Each lLanduseId As Integer In P_norm
-                tmpKey = "P" & lLanduseId.ToString()
+            For Each lLanduseId As Integer In lPerlndIds
+                lLanduseKey = "P" & lLanduseId.ToString()
                 Dim lClRchresSpecs As clsReach = attListRchres.ItemByKey(lOperID)
-                tmpArea = lClRchresSpecs.AreaOfLanduseInReach(tmpKey)
+                lArea = lClRchresSpecs.AreaOfLanduseInReach(lLanduseKey)
                 lClRchresSpecs = Nothing
 
                 ' Every listed landuse is written with a BMP area percentage of 100. The area
                 ' comes from the reach's own landuse lookup under keys such as "P101".
-                their_values = lOperID & vbTab & "p" & vbTab & lLanduseId & vbTab & "100" & vbTab & tmpArea 'area in acres
-                lTextReport.AppendLine(their_values)
+                lRow = lOperID & vbTab & "p" & vbTab & lLanduseId & vbTab & "100" & vbTab & lArea 'area in acres
+                lTextReport.AppendLine(lRow)
 
             Next
 
-            For Each lLanduseId As Integer In I_norm
-                tmpKey = "I" & lLanduseId.ToString()
+            For Each lLanduseId As Integer In lImplndIds
+                lLanduseKey = "I" & lLanduseId.ToString()
                 Dim lClRchresSpecs As clsReach = attListRchres.ItemByKey(lOperID)
-                tmpArea = lClRchresSpecs.AreaOfLanduseInReach(tmpKey)
+                lArea = lClRchresSpecs.AreaOfLanduseInReach(lLanduseKey)
                 lClRchresSpecs = Nothing
-                their_values = lOperID & vbTab & "i" & vbTab & lLanduseId & vbTab & "100" & vbTab & tmpArea 'area in acres
-                lTextReport.AppendLine(their_values)
+                lRow = lOperID & vbTab & "i" & vbTab & lLanduseId & vbTab & "100" & vbTab & lArea 'area in acres
+                lTextReport.AppendLine(lRow)
             Next
 
             ' The id lists are emptied per reach so each reach's rows list only its own landuses.
-            P_norm.Clear()
-            I_norm.Clear()
+            lPerlndIds.Clear()
+            lImplndIds.Clear()
 
         Next
 
