@@ -2876,19 +2876,18 @@ Public Class clsProject
                 Next
             End If
 
-            Dim lLoadCollecoin As atcCollection = Nothing
-            Dim lLoadCollecoinPS As atcCollection = Nothing
+            Dim lLoadCollection As atcCollection = Nothing
 
             For Each lRchresSpec As clsReach In attSpec.ListReachesWithSpecs
                 Dim lRchres As clsReach = attListRchres.ItemByKey(lRchresSpec.attId)
                 If Not lRchres Is Nothing Then
                     If aPtSrc Then
-                        lLoadCollecoin = lRchresSpec.attLoadsPS
+                        lLoadCollection = lRchresSpec.attLoadsPS
                     Else
-                        lLoadCollecoin = lRchresSpec.attLoads
+                        lLoadCollection = lRchresSpec.attLoads
                     End If
 
-                    For Each lSpecLoad As clsLoadScenario In lLoadCollecoin
+                    For Each lSpecLoad As clsLoadScenario In lLoadCollection
                         If lSpecLoad.IsTargeted Then
 
                             Dim lLoad As clsLoadScenario = Nothing
@@ -2899,8 +2898,7 @@ Public Class clsProject
                             End If
 
                             If Not lLoad Is Nothing Then
-                                Dim ltbd As atcTableDelimited = ltable 'reference 
-                                ltbd.CurrentRecord += 1
+                                .CurrentRecord += 1
                                 Dim lLastIndx As Integer = lLoad.attBMPHistory.Count - 1
                                 Dim lLastCondHisData As BmpEffect = lLoad.attBMPHistory(lLastIndx)
                                 Dim lStartConcValue As String = "-"
@@ -2933,20 +2931,20 @@ Public Class clsProject
                                 If lLoad.IsPointSource Then 'link point source name to reach ids so it becomes clear which point source this is
                                     ' Point-source rows are labelled "PTSRC:reach id", the form
                                     ' CheckIni parses back.
-                                    ltbd.Value(1) = "PTSRC:" & lRchres.attId
+                                    .Value(1) = "PTSRC:" & lRchres.attId
                                 Else
-                                    ltbd.Value(1) = lRchres.attId
+                                    .Value(1) = lRchres.attId
                                 End If
 
-                                ltbd.Value(2) = lLoad.attConstituent
-                                ltbd.Value(3) = CStr(lLoad.attBMPHistory(0).attLoadConc)
-                                ltbd.Value(4) = CStr(lLastCondHisData.attLoadConc)
-                                ltbd.Value(5) = CStr(lLastCondHisData.attBMPFactor)
+                                .Value(2) = lLoad.attConstituent
+                                .Value(3) = CStr(lLoad.attBMPHistory(0).attLoadConc)
+                                .Value(4) = CStr(lLastCondHisData.attLoadConc)
+                                .Value(5) = CStr(lLastCondHisData.attBMPFactor)
 
-                                ltbd.Value(6) = lStartConcValue
-                                ltbd.Value(7) = lStartMFactValue
-                                ltbd.Value(8) = lNextLastConcValue
-                                ltbd.Value(9) = lNextLastMFactValue
+                                .Value(6) = lStartConcValue
+                                .Value(7) = lStartMFactValue
+                                .Value(8) = lNextLastConcValue
+                                .Value(9) = lNextLastMFactValue
 
                             End If
                         End If
@@ -2969,21 +2967,21 @@ Public Class clsProject
         ' The log keeps a window of past BMP columns plus the previous and current trial. The
         ' window's lower end starts at TrialCount and its upper end at 1; point-source histories
         ' of targeted loads then narrow or widen them.
-        Dim loopLastNum As Integer = TrialCount
+        Dim lWindowStart As Integer = TrialCount
 
         'find the maximum index that current includes the previous points
-        Dim loopLastLoopNum As Integer = 1
+        Dim lWindowEnd As Integer = 1
         For Each lchres As clsReach In attListRchres
             For Each lLoadSpec As clsLoadScenario In lchres.attLoads
                 If lLoadSpec.IsTargeted Then
                     Dim lFoundPtSrc As Boolean = False
 
                     Dim lPtSrcSpec As clsLoadScenario = Nothing
-                    For Each lLoadScenarioSPTcr As clsLoadScenario In lchres.attLoadsPS
-                        Dim lConstituent As String = FindMatchingTargetConstituent(lLoadScenarioSPTcr)
+                    For Each lPtSrc As clsLoadScenario In lchres.attLoadsPS
+                        Dim lConstituent As String = FindMatchingTargetConstituent(lPtSrc)
                         If lConstituent = lLoadSpec.attConstituent Then
                             lFoundPtSrc = True
-                            lPtSrcSpec = lLoadScenarioSPTcr
+                            lPtSrcSpec = lPtSrc
                             Exit For
                         End If
                     Next
@@ -3022,15 +3020,15 @@ Public Class clsProject
                         If foundReduction Then
                             ' Across all loads the window start becomes the smallest
                             ' partial-reduction index found.
-                            If loopLastNum > itemsCondition Then
-                                loopLastNum = itemsCondition '
+                            If lWindowStart > itemsCondition Then
+                                lWindowStart = itemsCondition '
                             End If
                         End If
                         If foundMAXReduction Then
                             ' Across all loads the window end becomes the largest zero-factor
                             ' index found.
-                            If loopLastLoopNum < maxLoopToken Then
-                                loopLastLoopNum = maxLoopToken
+                            If lWindowEnd < maxLoopToken Then
+                                lWindowEnd = maxLoopToken
                             End If
                         End If
                     End If
@@ -3039,31 +3037,31 @@ Public Class clsProject
         Next
         ' The bounds are swapped if inverted. If equal, the start moves back two trials but not
         ' below 0. Example: 4 and 4 become 2 and 4.
-        If loopLastNum > loopLastLoopNum Then
-            Dim tmp As Integer = loopLastNum
-            loopLastNum = loopLastLoopNum
-            loopLastLoopNum = tmp
-        ElseIf loopLastNum = loopLastLoopNum Then
-            loopLastNum -= 2  'to show the progression in the lookup anyway
-            If loopLastNum < 0 Then
-                loopLastNum = 0
+        If lWindowStart > lWindowEnd Then
+            Dim tmp As Integer = lWindowStart
+            lWindowStart = lWindowEnd
+            lWindowEnd = tmp
+        ElseIf lWindowStart = lWindowEnd Then
+            lWindowStart -= 2  'to show the progression in the lookup anyway
+            If lWindowStart < 0 Then
+                lWindowStart = 0
             End If
         End If
 
-        Dim lNoPastBMP As Boolean = True
-        ' lNoPastBMP is True only when the window starts at 2 or later. With a start of 0 or 1 the
+        Dim lHasPastBMP As Boolean = True
+        ' lHasPastBMP is True only when the window starts at 2 or later. With a start of 0 or 1 the
         ' table keeps 8 fields: BMP1 is the previous trial and BMP2 the current one.
-        If loopLastNum = 0 OrElse loopLastNum = 1 Then
+        If lWindowStart = 0 OrElse lWindowStart = 1 Then
             ' starts at zero if there were no previous bmp-records at all
-            lNoPastBMP = False
+            lHasPastBMP = False
         End If
         Dim tableresult As New atcTableDelimited
         tableresult.Delimiter = vbTab
         tableresult.NumFields = 8 'basic number of fields
-        If lNoPastBMP = True Then
+        If lHasPastBMP = True Then
             ' Example: a window from 2 to 5 adds 4 columns, giving 12 fields. BMP1..BMP4 are in
             ' fields 7..10, the previous trial in 11 and the current trial in 12.
-            tableresult.NumFields += (loopLastLoopNum - loopLastNum + 1)
+            tableresult.NumFields += (lWindowEnd - lWindowStart + 1)
         End If
 
         'set names for its fields
@@ -3076,25 +3074,25 @@ Public Class clsProject
         Dim ColCounter = 6       '
         Dim BmpHistColCounter = 0
 
-        If lNoPastBMP = True Then
-            ' Window column names run from BMP1 upward, one per trial index from loopLastNum to
-            ' loopLastLoopNum inclusive.
-            For lColIndex As Integer = loopLastNum To loopLastLoopNum
-                BmpHistColCounter = lColIndex - loopLastNum + 1
+        If lHasPastBMP = True Then
+            ' Window column names run from BMP1 upward, one per trial index from lWindowStart to
+            ' lWindowEnd inclusive.
+            For lColIndex As Integer = lWindowStart To lWindowEnd
+                BmpHistColCounter = lColIndex - lWindowStart + 1
                 tableresult.FieldName(ColCounter + BmpHistColCounter) = "BMP" & BmpHistColCounter
             Next
         End If
 
-        If lNoPastBMP = True Then
-            BmpHistColCounter = loopLastLoopNum - loopLastNum + 2
+        If lHasPastBMP = True Then
+            BmpHistColCounter = lWindowEnd - lWindowStart + 2
             tableresult.FieldName(ColCounter + BmpHistColCounter) = "BMP" & BmpHistColCounter
         Else
             BmpHistColCounter = 1
             tableresult.FieldName(ColCounter + BmpHistColCounter) = "BMP" & BmpHistColCounter
         End If
 
-        If lNoPastBMP = True Then
-            BmpHistColCounter = loopLastLoopNum - loopLastNum + 3
+        If lHasPastBMP = True Then
+            BmpHistColCounter = lWindowEnd - lWindowStart + 3
             tableresult.FieldName(ColCounter + BmpHistColCounter) = "BMP" & BmpHistColCounter
         Else
             BmpHistColCounter = 2
@@ -3129,11 +3127,11 @@ Public Class clsProject
                     Dim lFoundPtSrc As Boolean = False
 
                     Dim lPtSrcSpec As clsLoadScenario = Nothing
-                    For Each lLoadScenarioSPTcr As clsLoadScenario In lchres.attLoadsPS
-                        Dim lConstituent As String = FindMatchingTargetConstituent(lLoadScenarioSPTcr)
+                    For Each lPtSrc As clsLoadScenario In lchres.attLoadsPS
+                        Dim lConstituent As String = FindMatchingTargetConstituent(lPtSrc)
                         If lConstituent = lLoadSpec.attConstituent Then
                             lFoundPtSrc = True
-                            lPtSrcSpec = lLoadScenarioSPTcr
+                            lPtSrcSpec = lPtSrc
                             Exit For
                         End If
                     Next
@@ -3159,31 +3157,31 @@ Public Class clsProject
                         End If
                         .Value(6) = CStr(lNPSStartCondition.attBMPFactor)
 
-                        If lNoPastBMP = True Then
+                        If lHasPastBMP = True Then
                             ' Window values are written only when the history reaches the window's
                             ' upper index. Shorter histories leave those cells empty rather than
                             ' failing on an absent entry.
-                            If lLoadSpec.attBMPHistory.Count - 1 >= loopLastLoopNum Then
-                                For lColIndex As Integer = loopLastNum To loopLastLoopNum
+                            If lLoadSpec.attBMPHistory.Count - 1 >= lWindowEnd Then
+                                For lColIndex As Integer = lWindowStart To lWindowEnd
                                     Dim lLoadCondition As BmpEffect = lLoadSpec.attBMPHistory(lColIndex)
-                                    Dim lHistColCounter As Integer = lColIndex - loopLastNum + 1
+                                    Dim lHistColCounter As Integer = lColIndex - lWindowStart + 1
                                     .Value(ColCounter + lHistColCounter) = CStr(lLoadCondition.attBMPFactor)
                                 Next
                             End If
                         End If
 
-                        If lNoPastBMP = True Then
-                            .Value(ColCounter + loopLastLoopNum - loopLastNum + 2) = CStr(lNPSPrevCondition.attBMPFactor)
+                        If lHasPastBMP = True Then
+                            .Value(ColCounter + lWindowEnd - lWindowStart + 2) = CStr(lNPSPrevCondition.attBMPFactor)
                         Else
                             .Value(ColCounter + 1) = CStr(lNPSPrevCondition.attBMPFactor)
                         End If
-                        If lNoPastBMP = True Then
+                        If lHasPastBMP = True Then
                             ' An absent entry for the current trial means that trial has not been
                             ' recorded; "LastRunInComp" marks it in place of a number.
                             If lNPSLastCondition Is Nothing Then
-                                .Value(ColCounter + loopLastLoopNum - loopLastNum + 3) = "LastRunInComp"
+                                .Value(ColCounter + lWindowEnd - lWindowStart + 3) = "LastRunInComp"
                             Else
-                                .Value(ColCounter + loopLastLoopNum - loopLastNum + 3) = CStr(lNPSLastCondition.attBMPFactor)
+                                .Value(ColCounter + lWindowEnd - lWindowStart + 3) = CStr(lNPSLastCondition.attBMPFactor)
                             End If
                         Else
                             If lNPSLastCondition Is Nothing Then
@@ -3207,26 +3205,26 @@ Public Class clsProject
                         End If
                         .Value(6) = CStr(lNPSStartCondition.attLoadConc)
 
-                        If lNoPastBMP = True Then
-                            If lLoadSpec.attBMPHistory.Count - 1 >= loopLastLoopNum Then
-                                For lColIndex As Integer = loopLastNum To loopLastLoopNum
+                        If lHasPastBMP = True Then
+                            If lLoadSpec.attBMPHistory.Count - 1 >= lWindowEnd Then
+                                For lColIndex As Integer = lWindowStart To lWindowEnd
                                     Dim lLoadCondition As BmpEffect = lLoadSpec.attBMPHistory(lColIndex)
-                                    Dim lHistColCounter As Integer = lColIndex - loopLastNum + 1
+                                    Dim lHistColCounter As Integer = lColIndex - lWindowStart + 1
                                     .Value(ColCounter + lHistColCounter) = CStr(lLoadCondition.attLoadConc)
                                 Next
                             End If
                         End If
 
-                        If lNoPastBMP = True Then
-                            .Value(ColCounter + loopLastLoopNum - loopLastNum + 2) = CStr(lNPSPrevCondition.attLoadConc)
+                        If lHasPastBMP = True Then
+                            .Value(ColCounter + lWindowEnd - lWindowStart + 2) = CStr(lNPSPrevCondition.attLoadConc)
                         Else
                             .Value(ColCounter + 1) = CStr(lNPSPrevCondition.attLoadConc)
                         End If
-                        If lNoPastBMP = True Then
+                        If lHasPastBMP = True Then
                             If lNPSLastCondition Is Nothing Then
-                                .Value(ColCounter + loopLastLoopNum - loopLastNum + 3) = "LastRunInComp"
+                                .Value(ColCounter + lWindowEnd - lWindowStart + 3) = "LastRunInComp"
                             Else
-                                .Value(ColCounter + loopLastLoopNum - loopLastNum + 3) = CStr(lNPSLastCondition.attLoadConc)
+                                .Value(ColCounter + lWindowEnd - lWindowStart + 3) = CStr(lNPSLastCondition.attLoadConc)
                             End If
                         Else
                             If lNPSLastCondition Is Nothing Then
@@ -3259,28 +3257,28 @@ Public Class clsProject
                             End If
                             .Value(6) = CStr(lPtStartCondition.attBMPFactor)
 
-                            If lNoPastBMP = True Then
-                                If lPtSrcSpec.attBMPHistory.Count - 1 >= loopLastLoopNum Then
-                                    For lColIndex As Integer = loopLastNum To loopLastLoopNum
+                            If lHasPastBMP = True Then
+                                If lPtSrcSpec.attBMPHistory.Count - 1 >= lWindowEnd Then
+                                    For lColIndex As Integer = lWindowStart To lWindowEnd
                                         Dim lLoadCondition As BmpEffect = lPtSrcSpec.attBMPHistory(lColIndex)
-                                        Dim lHistColCounter As Integer = lColIndex - loopLastNum + 1
+                                        Dim lHistColCounter As Integer = lColIndex - lWindowStart + 1
                                         .Value(ColCounter + lHistColCounter) = CStr(lLoadCondition.attBMPFactor)
                                     Next
                                 End If
                             End If
 
-                            If lNoPastBMP = True Then
-                                .Value(ColCounter + loopLastLoopNum - loopLastNum + 2) = CStr(lPtPrevCondition.attBMPFactor)
+                            If lHasPastBMP = True Then
+                                .Value(ColCounter + lWindowEnd - lWindowStart + 2) = CStr(lPtPrevCondition.attBMPFactor)
                             Else
                                 .Value(ColCounter + 1) = CStr(lPtPrevCondition.attBMPFactor)
                             End If
 
 
-                            If lNoPastBMP = True Then
+                            If lHasPastBMP = True Then
                                 If lPtLastCondition Is Nothing Then
-                                    .Value(ColCounter + loopLastLoopNum - loopLastNum + 3) = "LastRunInComp"
+                                    .Value(ColCounter + lWindowEnd - lWindowStart + 3) = "LastRunInComp"
                                 Else
-                                    .Value(ColCounter + loopLastLoopNum - loopLastNum + 3) = CStr(lPtLastCondition.attBMPFactor)
+                                    .Value(ColCounter + lWindowEnd - lWindowStart + 3) = CStr(lPtLastCondition.attBMPFactor)
                                 End If
                             Else
                                 If lPtLastCondition Is Nothing Then
@@ -3303,28 +3301,28 @@ Public Class clsProject
                             End If
                             .Value(6) = CStr(lPtStartCondition.attLoadConc)
 
-                            If lNoPastBMP = True Then
-                                If lPtSrcSpec.attBMPHistory.Count - 1 >= loopLastLoopNum Then
-                                    For lColIndex As Integer = loopLastNum To loopLastLoopNum
+                            If lHasPastBMP = True Then
+                                If lPtSrcSpec.attBMPHistory.Count - 1 >= lWindowEnd Then
+                                    For lColIndex As Integer = lWindowStart To lWindowEnd
                                         Dim lLoadCondition As BmpEffect = lPtSrcSpec.attBMPHistory(lColIndex)
-                                        Dim lHistColCounter As Integer = lColIndex - loopLastNum + 1
+                                        Dim lHistColCounter As Integer = lColIndex - lWindowStart + 1
                                         .Value(ColCounter + lHistColCounter) = CStr(lLoadCondition.attLoadConc)
                                     Next
                                 End If
                             End If
 
-                            If lNoPastBMP = True Then
-                                .Value(ColCounter + loopLastLoopNum - loopLastNum + 2) = CStr(lPtPrevCondition.attLoadConc)
+                            If lHasPastBMP = True Then
+                                .Value(ColCounter + lWindowEnd - lWindowStart + 2) = CStr(lPtPrevCondition.attLoadConc)
                             Else
                                 .Value(ColCounter + 1) = CStr(lPtPrevCondition.attLoadConc)
                             End If
 
 
-                            If lNoPastBMP = True Then
+                            If lHasPastBMP = True Then
                                 If lPtLastCondition Is Nothing Then
-                                    .Value(ColCounter + loopLastLoopNum - loopLastNum + 3) = "LastRunInComp"
+                                    .Value(ColCounter + lWindowEnd - lWindowStart + 3) = "LastRunInComp"
                                 Else
-                                    .Value(ColCounter + loopLastLoopNum - loopLastNum + 3) = CStr(lPtLastCondition.attLoadConc)
+                                    .Value(ColCounter + lWindowEnd - lWindowStart + 3) = CStr(lPtLastCondition.attLoadConc)
                                 End If
                             Else
                                 If lPtLastCondition Is Nothing Then
