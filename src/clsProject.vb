@@ -350,7 +350,6 @@ Public Class clsProject
         End If
 
         clsReach.attTrialNumber = 0 'reset
-        Dim lOutputWDMId As String = ""
         For Each operation As HspfOperation In OpnBlks("RCHRES").Ids
             Logger.Status("Processing " & operation.Name & ":" & operation.Id)
             For Each lConnection As HspfConnection In operation.Targets
@@ -699,18 +698,13 @@ Public Class clsProject
                     Dim LoadMfactColt As Integer = 4
                     Dim startLoadConcentColt As Integer = 5
                     Dim startBMPColt As Integer = 6
-                    Dim endColt As Integer = .NumFields - 1
-                    Dim nFields As Integer = .NumFields
 
                     .CurrentRecord = 1
-
-                    Dim lHasConditions As Boolean = False
-                    If .NumFields > 8 Then lHasConditions = True
 
                     If SPECIsReady Then attSpec.SaveLastChangeOnly = False
 
                     While Not .EOF
-                        If String.IsNullOrEmpty(.Value(1)) OrElse .Value(1).Contains("***") Then
+                        If String.IsNullOrEmpty(.Value(RchresColt)) OrElse .Value(RchresColt).Contains("***") Then
                             .MoveNext()
                             Continue While
                         End If
@@ -718,7 +712,7 @@ Public Class clsProject
                         ' LASTRUN must precede the data rows, because the history-column mapping
                         ' below uses TrialCountStart. A value of 0 means no trial has been
                         ' recorded, so the rest of the file is ignored.
-                        If .Value(1) = "LASTRUN" Then
+                        If .Value(RchresColt) = "LASTRUN" Then
                             Dim lAlreadyRan As Integer = 0
                             If Integer.TryParse(.Value(2), lAlreadyRan) Then
                                 If lAlreadyRan = 0 Then
@@ -739,7 +733,7 @@ Public Class clsProject
 
                             ' Only integer reach ids are read. Rows whose first column does not
                             ' parse, such as LASTRUN variants or "PTSRC:" labels, are skipped.
-                            If Integer.TryParse(.Value(1), lRchresId) Then
+                            If Integer.TryParse(.Value(RchresColt), lRchresId) Then
                                 Dim lReach As clsReach
                                 lReach = attListRchres.ItemByKey(lRchresId)
                                 If lReach IsNot Nothing Then
@@ -1251,8 +1245,8 @@ Public Class clsProject
         Dim lRchNode As HspfOperation = aRchspec.RchresOperation
         Dim lUpstreamOpns As atcCollection = FindUpstreamOpns(lRchNode, True)
         Dim lFound As Boolean = True
-        For Each loOpn_Up As HspfOperation In lUpstreamOpns
-            Dim lRch As clsReach = attSpec.ListReachesWithSpecs.ItemByKey(loOpn_Up.Id)
+        For Each lUpstreamOpn As HspfOperation In lUpstreamOpns
+            Dim lRch As clsReach = attSpec.ListReachesWithSpecs.ItemByKey(lUpstreamOpn.Id)
             If Not lRch Is Nothing Then
                 If lRch(-1, True, "") Then
                     lFound = False
@@ -1423,12 +1417,12 @@ Public Class clsProject
 
         For Each lkeyitm As String In lUniqueCons.Keys
 
-            Dim losccr As Integer = lUniqueCons.ItemByKey(lkeyitm)
-            Dim lsmaxacheive As Integer = lUniqueConsMax.ItemByKey(lkeyitm)
+            Dim lOccurrences As Integer = lUniqueCons.ItemByKey(lkeyitm)
+            Dim lAchieved As Integer = lUniqueConsMax.ItemByKey(lkeyitm)
 
             lTextReport.Append(lkeyitm.PadRight(constiHeader.Length))
-            lTextReport.Append(losccr.ToString.PadRight(totalOccurrHeader.Length))
-            lTextReport.Append(lsmaxacheive.ToString.PadRight(screeningLevelAchievedHeader.Length))
+            lTextReport.Append(lOccurrences.ToString.PadRight(totalOccurrHeader.Length))
+            lTextReport.Append(lAchieved.ToString.PadRight(screeningLevelAchievedHeader.Length))
             lTextReport.AppendLine()
 
         Next
@@ -2110,7 +2104,6 @@ Public Class clsProject
         'specific constituents of interest
         Dim lReachesIds As atcCollection = GetSpecFileReachesList()
 
-        Dim lText2 As String = ""
         Dim lCount As Integer = lReachesIds.Count
         Dim lIndex As Integer = 1
         If attShowStatus Then Logger.Status("Checking flow range specification against streamflow in reaches")
